@@ -1,0 +1,224 @@
+Imports System.Runtime.InteropServices
+
+Imports ESRI.ArcGIS.Framework
+Imports ESRI.ArcGIS.ADF.CATIDs
+Imports ESRI.ArcGIS.ADF.BaseClasses
+
+Imports ESRI.ArcGIS.ArcMapUI
+
+''' <summary>
+''' Command that opens the extension's help file at its table of contents.
+''' </summary>
+<Guid("88b056ed-d557-4409-b0b1-d9e67874070c", _
+    ), _
+    ClassInterface(ClassInterfaceType.None), _
+    ProgId("ArcMapClassElriMex.cmdXtnHelp"), _
+    ComClass("88b056ed-d557-4409-b0b1-d9e67874070c", "24222324-85a0-4486-a2f9-e2504d605a0a", "8d9387be-8df8-47f1-853b-3a55640cd61f")> _
+Public NotInheritable Class cmdXtnHelp
+    Inherits BaseCommand
+
+    ' update COM Registration 
+#Region "COM Registration Function(s)"
+    ''' <summary>
+    ''' Runs during COM registration and adds the class to the ArcMap command category so that
+    ''' ArcMap can list it.
+    ''' </summary>
+    <ComRegisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub RegisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryRegistration(registerType)
+    End Sub
+
+    <ComUnregisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub UnregisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryUnregistration(registerType)
+    End Sub
+
+    ''' <summary>
+    ''' Required method for ArcGIS Component Category registration - 
+    ''' Do not modify the contents of this method with the code editor.
+    ''' </summary>
+    Private Shared Sub ArcGISCategoryRegistration(ByVal registerType As Type)
+        ' The doubled braces produce literal braces around the GUID, for example
+        ' "HKEY_CLASSES_ROOT\CLSID\{88b056ed-...}".
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        MxCommands.Register(regKey)
+
+    End Sub
+
+    ''' <summary>
+    ''' Required method for ArcGIS Component Category unregistration - 
+    ''' Do not modify the contents of this method with the code editor.
+    ''' </summary>
+    Private Shared Sub ArcGISCategoryUnregistration(ByVal registerType As Type)
+        ' Must build the same key as the registration, or the category entry is left behind.
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        MxCommands.Unregister(regKey)
+
+    End Sub
+
+#End Region
+
+    Public Const ClassId As String = "88b056ed-d557-4409-b0b1-d9e67874070c"
+    Public Const InterfaceId As String = "24222324-85a0-4486-a2f9-e2504d605a0a"
+    Public Const EventsId As String = "8d9387be-8df8-47f1-853b-3a55640cd61f"
+
+    Dim mGdExtension As ElriMexExtension
+    Private mApplication As IApplication
+
+    Public Sub New()
+        mGdExtension = ElriMexExtension.GetElriMexExtension()
+
+        MyBase.m_category = "ElriMex"
+        MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnHelp_Caption")
+        MyBase.m_message = mGdExtension.GetResTerm("cmdXtnHelp_Message")
+        MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnHelp_ToolTip")
+        MyBase.m_name = "ElriMex_cmdXtnHelp"
+
+        Try
+            ' The bitmap is read from an embedded resource named after the class, here
+            ' "cmdXtnHelp.bmp", in the namespace of the type.
+            Dim resourceName As String = Me.GetType().Name & ".bmp"
+            MyBase.m_bitmap = New Bitmap(Me.GetType(), resourceName)
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
+        End Try
+    End Sub
+
+#Region "Overridden Class Methods"
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        ' With a Nothing hook, mApplication stays Nothing and m_enabled keeps its default value.
+        If Not hook Is Nothing Then
+            ' CType throws if the hook does not implement IApplication.
+            mApplication = CType(hook, IApplication)
+
+            'Disable if it is not ArcMap
+            If TypeOf hook Is IMxApplication Then
+                ' The command is enabled only when it is hosted in ArcMap.
+                MyBase.m_enabled = True
+            Else
+                MyBase.m_enabled = False
+            End If
+
+        End If
+    End Sub
+
+    Public Overrides Sub OnClick()
+        Help.ShowHelp(Nothing, String.Format("file://{0}", gElriMex.GetResHelp), HelpNavigator.TableOfContents)
+    End Sub
+
+#End Region
+End Class
+
+''' <summary>
+''' Command that shows the extension's about box.
+''' </summary>
+<Guid("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", _
+), _
+    ComClass("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", "d76cb651-c13d-4bbc-a1da-9067c8faa0f4", "71494f1a-15d4-46f1-abcd-914ef7bb9f4d"), _
+    ClassInterface(ClassInterfaceType.None), _
+    ProgId("ArcMapClassElriMex.cmdXtnInfo")> _
+Public NotInheritable Class cmdXtnInfo
+    Inherits BaseCommand
+
+    ' update COM Registration 
+#Region "COM Registration Function(s)"
+    <ComRegisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub RegisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryRegistration(registerType)
+    End Sub
+
+    <ComUnregisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub UnregisterFunction(ByVal registerType As Type)
+        ' Required for ArcGIS Component Category Registrar support
+        ArcGISCategoryUnregistration(registerType)
+    End Sub
+
+    ''' <summary>
+    ''' Required method for ArcGIS Component Category registration - 
+    ''' Do not modify the contents of this method with the code editor.
+    ''' </summary>
+    Private Shared Sub ArcGISCategoryRegistration(ByVal registerType As Type)
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        MxCommands.Register(regKey)
+
+    End Sub
+
+    ''' <summary>
+    ''' Required method for ArcGIS Component Category unregistration - 
+    ''' Do not modify the contents of this method with the code editor.
+    ''' </summary>
+    Private Shared Sub ArcGISCategoryUnregistration(ByVal registerType As Type)
+        Dim regKey As String = String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID)
+        MxCommands.Unregister(regKey)
+
+    End Sub
+
+#End Region
+
+
+    Public Const ClassId As String = "3048bfc2-8c27-4582-b26b-0e1fafa7f5e1"
+    Public Const InterfaceId As String = "d76cb651-c13d-4bbc-a1da-9067c8faa0f4"
+    Public Const EventsId As String = "71494f1a-15d4-46f1-abcd-914ef7bb9f4d"
+
+    Dim mGdExtension As ElriMexExtension
+    Private mApplication As IApplication
+
+    Public Sub New()
+        mGdExtension = ElriMexExtension.GetElriMexExtension()
+
+        MyBase.m_category = "ElriMex"
+        MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnInfo_Caption")
+        MyBase.m_message = mGdExtension.GetResTerm("cmdXtnInfo_Message")
+        MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnInfo_ToolTip")
+        MyBase.m_name = "ElriMex_cmdXtnInfo"
+
+        Try
+            Dim resourceName As String = Me.GetType().Name & ".bmp"
+            ' The bitmap is read from an embedded resource named after the class,
+            ' "cmdXtnInfo.bmp". A missing resource is only traced.
+            MyBase.m_bitmap = New Bitmap(Me.GetType(), resourceName)
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
+        End Try
+    End Sub
+
+#Region "Overridden Class Methods"
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        ' With a Nothing hook, the command keeps its default enabled state.
+        If Not hook Is Nothing Then
+            mApplication = CType(hook, IApplication)
+
+            'Disable if it is not ArcMap
+            If TypeOf hook Is IMxApplication Then
+                ' The command is enabled only when it is hosted in ArcMap.
+                MyBase.m_enabled = True
+            Else
+                MyBase.m_enabled = False
+            End If
+
+        End If
+    End Sub
+
+    Public Overrides Sub OnClick()
+        ' A new form is created on each click and shown modally.
+        Dim frmGDInfo As New frmXtnInfo
+
+        With frmGDInfo
+            ' Trim removes leading and trailing dots from the caption, so "About..." becomes
+            ' "About".
+            .Text = Me.Caption.Trim("."c)
+            .StartPosition = FormStartPosition.CenterParent
+            .ShowDialog()
+        End With
+
+    End Sub
+
+#End Region
+End Class

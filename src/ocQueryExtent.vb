@@ -1,0 +1,75 @@
+Imports System.ComponentModel
+
+<TypeConverter(GetType(ocQueryExtentTypeConverter))> _
+Public Class ocQueryExtent
+
+	Public _Xmax As Double
+	Public _Xmin As Double
+	Public _Ymax As Double
+	Public _Ymin As Double
+
+	Public Sub New(ByRef aXmin As Double, ByRef aYmin As Double, ByRef aXmax As Double, ByRef aYmax As Double)
+		_Xmax = aXmax
+		_Xmin = aXmin
+		_Ymax = aYmax
+		_Ymin = aYmin
+	End Sub
+
+	Public Sub New(ByVal value As String)
+		Try
+			' Expects "(Xmin, Ymin),(Xmax, Ymax)". Parentheses are stripped and exactly four
+			' comma-separated numbers must remain, converted in the current culture.
+			Dim coords() As String = value.Replace("(", "").Replace(")", "").Split(New Char() {","c})
+			If coords.Length <> 4 Then Throw New ApplicationException("Exception Occured")
+
+			_Xmin = coords(0)
+			_Ymin = coords(1)
+			_Xmax = coords(2)
+			_Ymax = coords(3)
+
+		Catch ex As Exception
+			' Any failure, including a number that does not convert, ends up as this
+			' ArgumentException.
+			Throw New ArgumentException("Format-Error ""(Xmin, Ymin),(Xmax, Ymax)""!")
+		End Try
+	End Sub
+
+	<Description("Right limit of QueryExtent")> _
+	Public ReadOnly Property Xmax() As Double
+		Get
+			Return _Xmax
+		End Get
+	End Property
+	<Description("Left limit of QueryExtent")> _
+	Public ReadOnly Property Xmin() As Double
+		Get
+			Return _Xmin
+		End Get
+	End Property
+	<Description("Top limit of QueryExtent")> _
+	Public ReadOnly Property Ymax() As Double
+		Get
+			Return _Ymax
+		End Get
+	End Property
+	<Description("Bottom limit of QueryExtent")> _
+	Public ReadOnly Property Ymin() As Double
+		Get
+			Return _Ymin
+		End Get
+	End Property
+
+	Public Overrides Function ToString() As String
+		' Three decimals with "." as the separator, so the text parses back only where the
+		' current culture also reads "." as the decimal point.
+		Const anyFormatString As String = "F3"
+		Dim anyCulture As New System.Globalization.CultureInfo("en-GB")
+
+		Return String.Format("({0}, {1}), ({2}, {3})", _
+		_Xmin.ToString(anyFormatString, anyCulture), _
+		_Ymin.ToString(anyFormatString, anyCulture), _
+		_Xmax.ToString(anyFormatString, anyCulture), _
+		_Ymax.ToString(anyFormatString, anyCulture))
+
+	End Function
+End Class
