@@ -55,6 +55,7 @@ Public NotInheritable Class ElriMexCommandApp
 #End Region
 #Region "Class Members"
     Private mApplication As IApplication
+    Private mGdExtension As ElriMexExtension
     ''' <summary>
     ''' The two images show the connection state on the button: the first for connected, the second
     ''' for disconnected or unavailable.

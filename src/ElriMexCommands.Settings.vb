@@ -16,8 +16,7 @@ Imports System.IO
 ''' match the constants below, or the COM registration and any saved toolbar layouts stop finding
 ''' the command.
 ''' </summary>
-<Guid("3bab9216-f0f2-48e1-8fd8-67dbf9a94d25"), _
- Microsoft.VisualBasic.ComClass("3bab9216-f0f2-48e1-8fd8-67dbf9a94d25", "fccff043-33e0-4105-9445-7c5e0a75d8a7", "c8e1db47-c30b-431c-9ae9-a363c74f9452"), _
+<Microsoft.VisualBasic.ComClass("3bab9216-f0f2-48e1-8fd8-67dbf9a94d25", "fccff043-33e0-4105-9445-7c5e0a75d8a7", "c8e1db47-c30b-431c-9ae9-a363c74f9452"), _
  ProgId("ArcMapClassElriMex.cmdXtnConf")> _
 Public NotInheritable Class cmdXtnConf
     Inherits BaseCommand
@@ -79,8 +78,7 @@ End Class
 ''' Command that lets the user pick a configuration file and load it into the user properties.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfOpen")> _
-<Guid("e233a29f-3af5-4797-8d6a-40661e2d8e24"), _
- ComClass("e233a29f-3af5-4797-8d6a-40661e2d8e24", "315bc7e4-eaf2-448a-8b5e-1399f3c1f264", "137c5aef-0e9e-4970-ab5c-1ce9a6ab5e52")> _
+<ComClass("e233a29f-3af5-4797-8d6a-40661e2d8e24", "315bc7e4-eaf2-448a-8b5e-1399f3c1f264", "137c5aef-0e9e-4970-ab5c-1ce9a6ab5e52")> _
 Public NotInheritable Class cmdXtnConfOpen
     Inherits BaseCommand
 
@@ -149,8 +147,7 @@ End Class
 ''' Command that reloads the last saved user settings from the user file.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfReset")> _
-<Guid("3aba364a-73ef-483c-845b-c24a9a216f79"), _
- ComClass("3aba364a-73ef-483c-845b-c24a9a216f79", "eb5e7011-9f8a-48e9-b3f2-bf4a8b686baa", "f1deae63-c2e7-4777-9f43-ded3e77a956f")> _
+<ComClass("3aba364a-73ef-483c-845b-c24a9a216f79", "eb5e7011-9f8a-48e9-b3f2-bf4a8b686baa", "f1deae63-c2e7-4777-9f43-ded3e77a956f")> _
 Public NotInheritable Class cmdXtnConfReset
     Inherits BaseCommand
 
@@ -229,8 +226,7 @@ End Class
 ''' Command that writes the user properties back to the configuration file currently loaded.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfSave")> _
-<Guid("d5f82940-128a-4de1-8a03-69f54bf37ac2"), _
-ComClass("d5f82940-128a-4de1-8a03-69f54bf37ac2", "49b0cc07-0383-4036-9c71-bea7263e1786", "bc793e9c-b8cd-4b5b-9a04-9598087e5145")> _
+<ComClass("d5f82940-128a-4de1-8a03-69f54bf37ac2", "49b0cc07-0383-4036-9c71-bea7263e1786", "bc793e9c-b8cd-4b5b-9a04-9598087e5145")> _
 Public NotInheritable Class cmdXtnConfSave
     Inherits BaseCommand
 
@@ -308,8 +304,7 @@ End Class
 ''' Command that writes the user properties to a new file chosen by the user.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfSaveAs")> _
-<Guid("32624924-c920-4c42-aa9b-e12a2eb219e7"), _
- ComClass("32624924-c920-4c42-aa9b-e12a2eb219e7", "9faad0d1-96e9-4a1e-999c-f17ee115d2a4", "e5d20ff3-4c37-4996-b2b9-971cde4054a6")> _
+<ComClass("32624924-c920-4c42-aa9b-e12a2eb219e7", "9faad0d1-96e9-4a1e-999c-f17ee115d2a4", "e5d20ff3-4c37-4996-b2b9-971cde4054a6")> _
 Public NotInheritable Class cmdXtnConfSaveAs
     Inherits BaseCommand
 

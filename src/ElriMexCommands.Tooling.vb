@@ -9,10 +9,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 ''' <summary>
 ''' Command that opens the extension's help file at its table of contents.
 ''' </summary>
-<Guid("88b056ed-d557-4409-b0b1-d9e67874070c", _
-    ), _
-    ClassInterface(ClassInterfaceType.None), _
-    ProgId("ArcMapClassElriMex.cmdXtnHelp"), _
+<ProgId("ArcMapClassElriMex.cmdXtnHelp"), _
     ComClass("88b056ed-d557-4409-b0b1-d9e67874070c", "24222324-85a0-4486-a2f9-e2504d605a0a", "8d9387be-8df8-47f1-853b-3a55640cd61f")> _
 Public NotInheritable Class cmdXtnHelp
     Inherits BaseCommand
@@ -116,10 +113,7 @@ End Class
 ''' <summary>
 ''' Command that shows the extension's about box.
 ''' </summary>
-<Guid("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", _
-), _
-    ComClass("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", "d76cb651-c13d-4bbc-a1da-9067c8faa0f4", "71494f1a-15d4-46f1-abcd-914ef7bb9f4d"), _
-    ClassInterface(ClassInterfaceType.None), _
+<ComClass("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", "d76cb651-c13d-4bbc-a1da-9067c8faa0f4", "71494f1a-15d4-46f1-abcd-914ef7bb9f4d"), _
     ProgId("ArcMapClassElriMex.cmdXtnInfo")> _
 Public NotInheritable Class cmdXtnInfo
     Inherits BaseCommand
@@ -221,4 +215,62 @@ Public NotInheritable Class cmdXtnInfo
     End Sub
 
 #End Region
+End Class
+
+''' <summary>
+''' Command that puts a support message (extension name and version, ElriMex state and licence,
+''' settings file) on the clipboard and shows it, so the user can paste it into a support request.
+''' </summary>
+<ComClass(cmdXtnSupport.ClassId, cmdXtnSupport.InterfaceId, cmdXtnSupport.EventsId), _
+    ProgId("ArcMapClassElriMex.cmdXtnSupport")> _
+Public NotInheritable Class cmdXtnSupport
+    Inherits BaseCommand
+
+    Public Const ClassId As String = "6d2a41c0-7b3e-4f8a-9c55-1e0b7d3f2a21"
+    Public Const InterfaceId As String = "6d2a41c0-7b3e-4f8a-9c55-1e0b7d3f2a22"
+    Public Const EventsId As String = "6d2a41c0-7b3e-4f8a-9c55-1e0b7d3f2a23"
+
+#Region "COM Registration Function(s)"
+    <ComRegisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub RegisterFunction(ByVal registerType As Type)
+        MxCommands.Register(String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID))
+    End Sub
+
+    <ComUnregisterFunction()> _
+    <ComVisible(False)> _
+    Shared Sub UnregisterFunction(ByVal registerType As Type)
+        MxCommands.Unregister(String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID))
+    End Sub
+#End Region
+
+    Public Sub New()
+        Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
+        MyBase.m_category = "ElriMex"
+        MyBase.m_caption = xtn.GetResTerm("cmdXtnSupport_Caption")
+        MyBase.m_message = xtn.GetResTerm("cmdXtnSupport_Message")
+        MyBase.m_toolTip = xtn.GetResTerm("cmdXtnSupport_ToolTip")
+        MyBase.m_name = "ElriMex_cmdXtnSupport"
+        Try
+            MyBase.m_bitmap = My.Resources.cmdXtnSupport_16
+        Catch ex As Exception
+            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
+        End Try
+    End Sub
+
+    Public Overrides Sub OnCreate(ByVal hook As Object)
+        If Not hook Is Nothing Then MyBase.m_enabled = TypeOf hook Is IMxApplication
+    End Sub
+
+    ''' <summary>The text of the support message.</summary>
+    Friend Shared Function SupportText() As String
+        Return String.Format("{0} {1}{2}{3}{2}{4}", ElriMexXtn.ocSettings.AppName, ElriMexXtn.ocSettings.AppVersion, vbCrLf, _
+                             ElriMex.ocElriMexApplication.getLicenceText, ElriMexXtn.ocSettings.getUserPath)
+    End Function
+
+    Public Overrides Sub OnClick()
+        Dim aText As String = SupportText()
+        Clipboard.SetText(aText)
+        MsgBox(aText, MsgBoxStyle.Information, gElriMex.GetResTitle("", Me.Caption.Trim("."c)))
+    End Sub
 End Class

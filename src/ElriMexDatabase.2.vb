@@ -460,7 +460,7 @@ Partial Public Class ElriMexDatabase
         ''' only show a message.
         ''' </summary>
         Friend Sub AddFromFile(ByVal aFileName As String, Optional ByVal aDbState As EnumState = EnumState.DbsUsed)
-            Dim dbCnn As System.Data.OleDb.OleDbConnectionStringBuilder
+            Dim dbCnn As System.Data.Common.DbConnectionStringBuilder
             Dim dbName As String
             Dim dbSrc As String
             Dim newDb As ElriMexDatabase = Nothing
@@ -469,19 +469,19 @@ Partial Public Class ElriMexDatabase
 
             Select Case extCur
                 Case ".mdb".ToLower
-                    dbCnn = New System.Data.OleDb.OleDbConnectionStringBuilder
+                    dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.Jet.OLEDB.4.0"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)
                     newDb = New ElriMexDatabase(dbName, dbCnn.ConnectionString, oxModul.elrimexDBSource.USR)
                 Case ".accdb".ToLower
-                    dbCnn = New System.Data.OleDb.OleDbConnectionStringBuilder
+                    dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.ACE.OLEDB.12.0"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)
                     newDb = New ElriMexDatabase(dbName, dbCnn.ConnectionString, oxModul.elrimexDBSource.USR)
                 Case ".sdf".ToLower
-                    dbCnn = New System.Data.OleDb.OleDbConnectionStringBuilder
+                    dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.SQLSERVER.CE.OLEDB.3.5"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)

@@ -31,6 +31,14 @@ Partial Public Class ElriMexDatabase
         CoordX1 = 11782
         CoordY1 = 11270
         CoordZ1 = 10758
+
+        ' Type flags in the low byte of the names above (as EnumFieldType), tested by
+        ' ElriMexQuery.SqlRequiredFieldType: integer, floating point, character, date, long text.
+        sqlNumeric = 2
+        sqlDecimal = 4
+        sqlChar = 8
+        sqlDateTime = 16
+        sqlText = 32
     End Enum
 
     Public Enum EnumFieldType
@@ -83,6 +91,12 @@ Partial Public Class ElriMexDatabase
         LOC_LOCREG_INVID
         LOC_LOCREG_WHERE_PrjID_AND
         GLQ_LAYER_WHERE_PrjID_AND
+
+        ' Used by ElriMexQuery: project clauses of the location and measurement (GLQ) templates
+        ' and the start SQL of a new extension query.
+        qryEigeneProjekte
+        qryEigeneMessungen
+        qryXtnSQL
     End Enum
 
     ''' <summary>
@@ -2099,7 +2113,7 @@ Partial Public Class ElriMexDatabase
                                         "AND ({2}{1}_GLQ_LAYER.PRJ_ID = {2}{1}_LOC_LOCREG.PRJ_ID) " & _
                            "WHERE {10}" & _
                                  "({2}{1}_GLQ_LAYER.GLQ_ID={11})"
-            Case EnumDbSql.Qry_LocGType_LOCREG_New
+            Case EnumDbSql.Qry_LocGType_LOCREG_New, EnumDbSql.qryXtnSQL
                 getDbSql = "SELECT {2}{1}_LOC_LOCREG.INVID, " & _
                                   "{2}{1}_LOC_LOCREG.LONGNAME, " & _
                                   "{2}{1}_LOC_LOCREG.XCOORD AS SQL_X1, " & _
@@ -2293,9 +2307,9 @@ Partial Public Class ElriMexDatabase
                 getDbSql = "SELECT count(*) AS SQL_LOCID_CNT " & _
                            "FROM {2}{1}_LOC_LOCREG " & _
                            "WHERE ({2}{1}_LOC_LOCREG.INVID In ({10}))"
-            Case EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND
+            Case EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND, EnumDbSql.qryEigeneProjekte
                 getDbSql = "({2}{1}_LOC_LOCREG.PRJ_ID = '{10}') AND "
-            Case EnumDbSql.GLQ_LAYER_WHERE_PrjID_AND
+            Case EnumDbSql.GLQ_LAYER_WHERE_PrjID_AND, EnumDbSql.qryEigeneMessungen
                 getDbSql = "({2}{1}_GLQ_LAYER.PRJ_ID = '{10}') AND "
             Case Else
                 ' Keys without a template are logged and thrown, so every new EnumDbSql member

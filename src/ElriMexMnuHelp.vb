@@ -7,6 +7,8 @@ Imports ESRI.ArcGIS.ADF.BaseClasses
 Partial Public NotInheritable Class ElriMexMnuHelp
     Inherits BaseMenu
 
+    Private mGdExtension As ElriMexExtension
+
     ''' <summary>
     ''' These GUIDs give the menu its COM identity; changing them breaks existing registrations.
     ''' </summary>
@@ -43,7 +45,7 @@ Partial Public NotInheritable Class ElriMexMnuHelp
         ' The extension is cached here; the Caption getter retries if this returned Nothing.
         mGdExtension = ElriMexExtension.GetElriMexExtension
         ' Items are ProgIDs shown in this order. Each BeginGroup starts a separated group.
-        AddItem("ArcMapClassElriMex.cmdQryMinScaleSet")
+        AddItem("ArcMapClassElriMex.cmdQryMinScale")
         BeginGroup()
         AddItem("ArcMapClassElriMex.cmdXtnHelp")
         AddItem("ArcMapClassElriMex.cmdXtnSupport")

@@ -213,7 +213,7 @@ Public Class ElriMexObject
             ' Loops while Item("#") is false and the user picks Retry, renewing the licence on
             ' each pass. Cancel leaves the loop and the licence check below decides the outcome.
             ' mComCmd is always empty here.
-            While Not _ComObject.Item("#") AndAlso _
+            While Not _ComObject.IsLicenced("#") AndAlso _
                   MsgBoxResult.Retry = MsgBox("ElriMex - Module could not be found!" & vbCrLf & vbCrLf & mComCmd, _
                                               MsgBoxStyle.RetryCancel + _
                                               MsgBoxStyle.Exclamation, _

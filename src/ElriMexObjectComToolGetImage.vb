@@ -58,7 +58,7 @@ Partial Public Class ElriMexObject
             Get
 
                 IsAvailable = False
-                If IsAvailable And mGdObject._ComObject.Item("Image Server") Then Return True
+                If IsAvailable And mGdObject._ComObject.IsLicenced("Image Server") Then Return True
                 If mGdObject._ComObject.isBuildEG("G2310712") Then Return True
 
             End Get

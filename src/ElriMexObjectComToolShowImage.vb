@@ -35,7 +35,7 @@ Partial Public Class ElriMexObject
 
         Friend Overrides ReadOnly Property IsAvailable() As Boolean
             Get
-                If mGdObject._ComObject.Item("Image Server") Then Return True
+                If mGdObject._ComObject.IsLicenced("Image Server") Then Return True
                 If mGdObject._ComObject.isBuildEG("G2310712") Then Return True
             End Get
         End Property

@@ -25,6 +25,7 @@ Public Class ElriMexProject
     Private mDesc()     As String
 
     Public Enum StateEnum
+        Unknown         = 0
         PrjUnknown      = 2
         PrjOpen         = 4
     End Enum

@@ -2683,7 +2683,7 @@ Public Class ElriMexQuery
     ''' the same COM object becomes unusable afterwards, not just comObj.
     ''' </summary>
     Public Sub Release(ByVal comObj As Object)
-        If Not IsNothing(comObj) Then
+        If Not IsNothing(comObj) AndAlso System.Runtime.InteropServices.Marshal.IsComObject(comObj) Then
             Dim refCount As Integer = 0
             Do
                 refCount = System.Runtime.InteropServices.Marshal.ReleaseComObject(comObj)

@@ -21,6 +21,7 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
 #End Region
 
     Private m_application As IApplication
+    Private m_extension As ElriMexExtension
 
     <ComRegisterFunction(), ComVisible(False)> _
     Public Overloads Shared Sub RegisterFunction(ByVal registerType As Type)

@@ -8,6 +8,8 @@ Partial Public NotInheritable Class mnuXtnMain
     Inherits BaseMenu
     Implements ESRI.ArcGIS.Framework.IRootLevelMenu
 
+    Private m_extension As ElriMexExtension
+
     ''' <summary>
     ''' These GUIDs give the menu its COM identity. IRootLevelMenu lets ArcMap offer it as a
     ''' top-level menu.

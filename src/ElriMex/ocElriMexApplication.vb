@@ -405,7 +405,7 @@ Namespace ElriMex
         Friend Function closeProg() As Integer
             Dim aResult As Integer
             Dim aCount As Integer = 0
-            If Prog IsNot Nothing Then
+            If Prog IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(Prog) Then
                 ' ReleaseComObject returns the remaining reference count. Looping to zero drops
                 ' every reference this process holds on the COM object.
                 Do
@@ -491,7 +491,12 @@ Namespace ElriMex
             ' GetTypeFromProgID returns Nothing when the ProgID is not registered. Nothing is not
             ' cached, so the lookup is retried on each call.
             If ProgType Is Nothing Then
-                ProgType = Type.GetTypeFromProgID(getProgID)
+                Try
+                    ProgType = Type.GetTypeFromProgID(getProgID)
+                Catch ex As NotImplementedException
+                    ' No COM (Mono): CreateObject finds the class by its ProgId attribute.
+                    Try : ProgType = CreateObject(getProgID).GetType : Catch : End Try
+                End Try
             End If
             Return ProgType
         End Function

@@ -5,8 +5,8 @@ Imports ESRI.ArcGIS.Geometry
 Imports ESRI.ArcGIS.Framework
 Imports Microsoft.Win32
 Imports stdole
-Imports oxModul = oxDBase.oxModulGeODBase
-Imports oxStd = oxDBase.oxModulStd
+Imports oxModul = ArcMapClassElriMex.oxModul
+Imports oxStd = ArcMapClassElriMex.oxModul
 Imports ArcMapClassElriMex.AGS
 
 Namespace ElriMexXtn
@@ -365,6 +365,22 @@ Public Class ocSettings
     Private Sub InitializeAGS()
         mAppPropSet.SetProperty("agsSpatialReference", UnknownCoordinateSystem())
     End Sub
+
+    Private Shared Function UnknownCoordinateSystem() As ISpatialReference
+        Return New UnknownCoordinateSystemClass
+    End Function
+
+    ''' <summary>
+    ''' A new catalog dialog for the config files (*.config) of cmdXtnConfOpen and cmdXtnConfSaveAs.
+    ''' </summary>
+    Friend Function ConfFileGxDialog() As ESRI.ArcGIS.CatalogUI.IGxDialog
+        Dim pGxDialog As ESRI.ArcGIS.CatalogUI.IGxDialog = New ESRI.ArcGIS.CatalogUI.GxDialogClass
+        pGxDialog.ObjectFilter = New GxFilterFileConfig
+        pGxDialog.RememberLocation = True
+        pGxDialog.AllowMultiSelect = False
+        pGxDialog.Title = "ElriMexXtn - Config-File"
+        Return pGxDialog
+    End Function
 
     Private Sub DebugSettings(Optional ByVal aPropSet As IPropertySet2 = Nothing, Optional ByVal aNames As String() = Nothing)
     End Sub
