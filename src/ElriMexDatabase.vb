@@ -1136,7 +1136,9 @@ Partial Public Class ElriMexDatabase
                         If dbPwd IsNot Nothing Then odbcCnn("Pwd") = dbPwd
                         aDbConnection = New System.Data.Odbc.OdbcConnection(odbcCnn.ConnectionString)
                     Else
-                        ' Connection with OleDbConnection
+                        ' Connection with OleDbConnection (not implemented in Mono, whose half-built
+                        ' OleDbConnection would throw again in its finalizer)
+                        If Type.GetType("Mono.Runtime") IsNot Nothing Then Throw New NotSupportedException("OleDb is not implemented.")
                         aDbConnection = New System.Data.OleDb.OleDbConnection(Me._ADOCnn)
                     End If
                     ' Open and Close only prove that the login works. The stored connection is
@@ -1164,6 +1166,7 @@ Partial Public Class ElriMexDatabase
                                 ' Connection with Credential from Dialog
                                 Cnv.Add(keyUsrName, _DbUsr)
                                 Cnv.Add(keyPwdName, _DbPwd)
+                                If Type.GetType("Mono.Runtime") IsNot Nothing Then Throw New NotSupportedException("OleDb is not implemented.")
                                 aDbConnection = New System.Data.OleDb.OleDbConnection(Cnv.ConnectionString)
                             End If
                             aDbConnection.Open()

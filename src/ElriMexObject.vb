@@ -203,12 +203,14 @@ Public Class ElriMexObject
 
             ' The foreground window is taken before openProg and given back after it, so focus
             ' returns to the window that had it before the start.
+            ' Without the User32 library (Mono) the handle stays zero and focus is left alone.
             Dim mAppHWnd As IntPtr
-            mAppHWnd = GetForegroundWindow()
+            Try : mAppHWnd = GetForegroundWindow() : Catch exU As DllNotFoundException : End Try
 
+            _ComObject.TimeOut = ComTimeOut
             mComRes = _ComObject.openProg()
 
-            SetForegroundWindow(mAppHWnd)
+            If mAppHWnd <> IntPtr.Zero Then SetForegroundWindow(mAppHWnd)
 
             ' Loops while Item("#") is false and the user picks Retry, renewing the licence on
             ' each pass. Cancel leaves the loop and the licence check below decides the outcome.
@@ -229,7 +231,7 @@ Public Class ElriMexObject
                 _ComObject.ObjectManagerVisible = True
             End If
 
-            SetForegroundWindow(mAppHWnd)
+            If mAppHWnd <> IntPtr.Zero Then SetForegroundWindow(mAppHWnd)
         Catch ex As System.Exception
             gElriMex.Log.Critical(ex.Message)
             MsgBox(ex.Message, vbCritical + vbOKOnly, "ElriMex")
