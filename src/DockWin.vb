@@ -238,7 +238,7 @@ End Class
 <ComClass(DockWinDef.ClassId, DockWinDef.InterfaceId, DockWinDef.EventsId), _
  ProgId("ArcMapClassElriMex.DockWinDef")> _
 Public NotInheritable Class DockWinDef
-    Implements IDockableWindowDef
+    Inherits DockableWindowDef
 
     Public Const ClassId As String = "7e3b9a51-2c4d-4f6e-8a1b-3d5c7e9f0a31"
     Public Const InterfaceId As String = "7e3b9a51-2c4d-4f6e-8a1b-3d5c7e9f0a32"
@@ -254,37 +254,62 @@ Public NotInheritable Class DockWinDef
         MxDockableWindows.Unregister(String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID))
     End Sub
 
-    Private m_DockWin As DockWin
+    Public Sub New()
+        MyBase.New("ElriMexCommand_Caption", "ElriMex_DockWin")
+    End Sub
+
+    Protected Overrides Function CreateControl() As Control
+        Return New DockWin
+    End Function
+End Class
+
+''' <summary>
+''' Base of the plug-in's dockable window definitions: the host creates the control once (OnCreate)
+''' and reaches it through UserData; the caption is a resource term.
+''' </summary>
+Public MustInherit Class DockableWindowDef
+    Implements IDockableWindowDef
+
+    Private ReadOnly mCaptionKey As String
+    Private ReadOnly mName As String
+    Private mControl As Control
+
+    Protected Sub New(ByVal aCaptionKey As String, ByVal aName As String)
+        mCaptionKey = aCaptionKey
+        mName = aName
+    End Sub
+
+    Protected MustOverride Function CreateControl() As Control
 
     Public ReadOnly Property Caption() As String Implements IDockableWindowDef.Caption
         Get
-            Return gElriMex.GetResTerm("ElriMexCommand_Caption")
+            Return gElriMex.GetResTerm(mCaptionKey)
         End Get
     End Property
 
     Public ReadOnly Property ChildHWND() As Integer Implements IDockableWindowDef.ChildHWND
         Get
-            Return m_DockWin.Handle.ToInt32
+            Return mControl.Handle.ToInt32
         End Get
     End Property
 
     Public ReadOnly Property Name() As String Implements IDockableWindowDef.Name
         Get
-            Return "ElriMex_DockWin"
+            Return mName
         End Get
     End Property
 
     Public Sub OnCreate(ByVal hook As Object) Implements IDockableWindowDef.OnCreate
-        m_DockWin = New DockWin
+        mControl = CreateControl()
     End Sub
 
     Public Sub OnDestroy() Implements IDockableWindowDef.OnDestroy
-        m_DockWin.Dispose()
+        mControl.Dispose()
     End Sub
 
     Public ReadOnly Property UserData() As Object Implements IDockableWindowDef.UserData
         Get
-            Return m_DockWin
+            Return mControl
         End Get
     End Property
 End Class

@@ -57,7 +57,7 @@ End Class
 <ComClass(OxComToolFrmPictureDef.ClassId, OxComToolFrmPictureDef.InterfaceId, OxComToolFrmPictureDef.EventsId), _
  ProgId("ArcMapClassElriMex.OxComToolFrmPictureDef")> _
 Public NotInheritable Class OxComToolFrmPictureDef
-    Implements IDockableWindowDef
+    Inherits DockableWindowDef
 
     Public Const ClassId As String = "f7309da8-9acf-4cbd-afeb-55fb95aa643f"
     Public Const InterfaceId As String = "f7309da8-9acf-4cbd-afeb-55fb95aa6440"
@@ -73,37 +73,11 @@ Public NotInheritable Class OxComToolFrmPictureDef
         MxDockableWindows.Unregister(String.Format("HKEY_CLASSES_ROOT\CLSID\{{{0}}}", registerType.GUID))
     End Sub
 
-    Private m_Frm As OxComToolFrmPicture
-
-    Public ReadOnly Property Caption() As String Implements IDockableWindowDef.Caption
-        Get
-            Return gElriMex.GetResTerm("comToolText_0016")
-        End Get
-    End Property
-
-    Public ReadOnly Property ChildHWND() As Integer Implements IDockableWindowDef.ChildHWND
-        Get
-            Return m_Frm.Handle.ToInt32
-        End Get
-    End Property
-
-    Public ReadOnly Property Name() As String Implements IDockableWindowDef.Name
-        Get
-            Return "ElriMex_OxComToolFrmPicture"
-        End Get
-    End Property
-
-    Public Sub OnCreate(ByVal hook As Object) Implements IDockableWindowDef.OnCreate
-        m_Frm = New OxComToolFrmPicture
+    Public Sub New()
+        MyBase.New("comToolText_0016", "ElriMex_OxComToolFrmPicture")
     End Sub
 
-    Public Sub OnDestroy() Implements IDockableWindowDef.OnDestroy
-        m_Frm.Dispose()
-    End Sub
-
-    Public ReadOnly Property UserData() As Object Implements IDockableWindowDef.UserData
-        Get
-            Return m_Frm
-        End Get
-    End Property
+    Protected Overrides Function CreateControl() As Control
+        Return New OxComToolFrmPicture
+    End Function
 End Class

@@ -7,7 +7,7 @@ Imports ESRI.ArcGIS.SystemUI
 ''' <summary>
 ''' Toolbar combo box listing the COM tools of ElriMexObject.Tools. The selected tool is what
 ''' cmdComToolSelection, cmdComToolHotlink and cmdComToolLayout act on; its Desc is kept in the
-''' setting comToolDescSelected. The tools are usable only while ElriMex is connected.
+''' setting comToolDescSelected. The tools are listed and usable once ElriMex is connected.
 ''' </summary>
 <ComClass(cboComTools.ClassId, cboComTools.InterfaceId, cboComTools.EventsId), _
  ProgId("ArcMapClassElriMex.cboComTools")> _
@@ -57,6 +57,13 @@ Public NotInheritable Class cboComTools
         If hook Is Nothing Then Return
         m_enabled = TypeOf hook Is IMxApplication
         sCboComTools = Me
+    End Sub
+
+    ''' <summary>
+    ''' Lists the available tools and selects the one of the setting comToolDescSelected. Whether a
+    ''' tool is available depends on the ElriMex licence, so this runs once ElriMex is connected.
+    ''' </summary>
+    Private Sub FillTools()
         Dim aSelected As Integer = CInt(ElriMexXtn.ocSettings.GetProperty("comToolDescSelected"))
         For Each aTool As ElriMexObject.ComToolBase In gElriMex.App.Tools
             If Not aTool.IsAvailable Then Continue For
@@ -82,6 +89,7 @@ Public NotInheritable Class cboComTools
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             mCbo.Enabled = m_enabled AndAlso ToolsEnabled
+            If mCbo.Enabled AndAlso mCbo.Items.Count = 0 Then FillTools()
             Return mCbo.Enabled
         End Get
     End Property
