@@ -104,7 +104,8 @@ Public NotInheritable Class cmdXtnHelp
     End Sub
 
     Public Overrides Sub OnClick()
-        Help.ShowHelp(Nothing, String.Format("file://{0}", gElriMex.GetResHelp), HelpNavigator.TableOfContents)
+        ' The plain overload: Mono's overload with a HelpNavigator does nothing; this one starts the help viewer.
+        Help.ShowHelp(Nothing, String.Format("file://{0}", gElriMex.GetResHelp))
     End Sub
 
 #End Region

@@ -126,6 +126,7 @@ Public NotInheritable Class ElriMexExtension
             RemoveHandler m_docEvents.OpenDocument, AddressOf OnOpenDocument
         End If
         ElriMexObject.ReleaseElriMexObject()
+        ElriMexXtn.ocSettings.SaveUserFile()
         If m_FrmProp IsNot Nothing Then m_FrmProp.Dispose()
         gElriMex = Nothing
     End Sub

@@ -37,13 +37,22 @@ Public Class ElriMexFrmProperty
         mPropSet = aPropSet
         Me.Text = aPropSet.ObjTitle
         PGrid.SelectedObject = aPropSet
+        If PGrid.SelectedGridItem IsNot Nothing Then mOldValue = PGrid.SelectedGridItem.Value
         BtnApply.Enabled = False
         Me.StartPosition = FormStartPosition.CenterParent
         Me.ShowDialog()
     End Sub
 
+    ''' <summary>Mono's grid hands the new value as OldValue: the value an item had when selected is kept here.</summary>
+    Private mOldValue As Object
+
+    Private Sub PGrid_SelectedGridItemChanged(ByVal s As Object, ByVal e As SelectedGridItemChangedEventArgs) Handles PGrid.SelectedGridItemChanged
+        If e.NewSelection IsNot Nothing Then mOldValue = e.NewSelection.Value
+    End Sub
+
     Private Sub PGrid_PropertyValueChanged(ByVal s As Object, ByVal e As PropertyValueChangedEventArgs) Handles PGrid.PropertyValueChanged
-        mPropSet.OnPropertyValueChanged(s, e)
+        mPropSet.OnPropertyValueChanged(s, New PropertyValueChangedEventArgs(e.ChangedItem, mOldValue))
+        mOldValue = e.ChangedItem.Value
         BtnApply.Enabled = mPropSet.IsChanged
     End Sub
 
@@ -59,6 +68,7 @@ Public Class ElriMexFrmProperty
     End Sub
 
     Private Sub BtnHelp_Click(ByVal sender As Object, ByVal e As EventArgs) Handles BtnHelp.Click
-        Help.ShowHelp(Me, String.Format("file://{0}", gElriMex.GetResHelp), HelpNavigator.KeywordIndex, mPropSet.HlpKeyword)
+        ' The keyword overload: Mono's overload with a HelpNavigator does nothing.
+        Help.ShowHelp(Me, String.Format("file://{0}", gElriMex.GetResHelp), mPropSet.HlpKeyword)
     End Sub
 End Class

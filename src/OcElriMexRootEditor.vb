@@ -72,6 +72,9 @@ Public Class OcElriMexRootEditor
             pFileInfo = New IO.FileInfo(pGxObject.FullName)
             ' The folder of the chosen file is stored, not the file path.
             Dim aFile As String = My.Computer.FileSystem.GetParentPath(pFileInfo.FullName)
+            ' In the form the setting keeps (trailing separator): Mono's grid reports a change only when
+            ' the property then holds the very value the editor returned.
+            ElriMexConfiguration.IsElriMexRoot(aFile)
 
             value = aFile
 

@@ -27,6 +27,6 @@ Public Class frmXtnInfo
     ''' <summary>Extension name and version, copyright, then the ElriMex licence text.</summary>
     Friend Shared Function InfoText() As String
         Return String.Format("{0} {1}{2}{3}{2}{2}{4}", ElriMexXtn.ocSettings.AppName, ElriMexXtn.ocSettings.AppVersion, vbCrLf, _
-                             My.Application.Info.Copyright, ElriMex.ocElriMexApplication.getLicenceText)
+                             ElriMexXtn.ocSettings.Info.Copyright, ElriMex.ocElriMexApplication.getLicenceText)
     End Function
 End Class

@@ -71,15 +71,21 @@ Public Class ocSettings
         End Get
     End Property
 
+    ''' <summary>
+    ''' The extension's own assembly: My.Application.Info describes the host's program wherever the host
+    ''' is a managed program (the host stand-in), and the extension only where it is not.
+    ''' </summary>
+    Friend Shared ReadOnly Info As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(GetType(ocSettings).Assembly)
+
     Friend Shared ReadOnly Property AppName() As String
         Get
-            Return My.Application.Info.ProductName
+            Return Info.ProductName
         End Get
     End Property
 
     Friend Shared ReadOnly Property AppVersion() As String
         Get
-            Dim sVersion As String = My.Application.Info.Version.ToString
+            Dim sVersion As String = Info.Version.ToString
             If sVersion.EndsWith(".0") Then sVersion = sVersion.Substring(0, sVersion.LastIndexOf("."))
             Return sVersion
         End Get
@@ -246,9 +252,9 @@ Public Class ocSettings
     End Property
 
     Friend Shared Function getUserPath() As String
-        Dim sCompany As String = My.Application.Info.CompanyName
-        Dim sProduct As String = My.Application.Info.ProductName
-        Dim sVersion As String = String.Format("{0}.{1}", My.Application.Info.Version.Major, My.Application.Info.Version.Minor)
+        Dim sCompany As String = Info.CompanyName
+        Dim sProduct As String = Info.ProductName
+        Dim sVersion As String = String.Format("{0}.{1}", Info.Version.Major, Info.Version.Minor)
 
         ' A company name whose first word matches the literal, ignoring case, is cut down to that
         ' word, so the folder name does not depend on the rest of the name.
@@ -540,7 +546,7 @@ Public Class ocSettings
 
     End Sub
 
-    Private Sub OnAfterLoad(ByRef aPropSet As IPropertySet2, ByVal ParamArray aWithoutProperties As String())
+    Friend Sub OnAfterLoad(ByRef aPropSet As IPropertySet2, ByVal ParamArray aWithoutProperties As String())
         '------------------------------------------------------------    
         '   Check Config-File if it was written with this application 
         '------------------------------------------------------------    
@@ -590,8 +596,11 @@ Public Class ocSettings
         'Save to tmp-File and rename if succedded 
         Dim sTmpFile As String = Path.ChangeExtension("tmp_" & Path.GetRandomFileName, "config")
         sTmpFile = Path.Combine(Self.UserPath, sTmpFile)
+        ' Save takes its target as the config file; the temporary file is none, so the reference stays.
+        Dim sConfFile As String = Self.ConfFile
         Try
             Self.Save(sTmpFile)
+            Self.ConfFile = sConfFile
             ' The old user file is deleted only after the temporary file has been written. The
             ' delete comes first because File.Move fails when the target exists.
             File.Delete(Self.UserFile)

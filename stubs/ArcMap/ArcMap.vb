@@ -529,6 +529,7 @@ Namespace ArcMap
                 Checked = Command.Checked OrElse isCurrentTool
                 For Each item As ToolStripItem In mItems
                     item.Enabled = Enabled
+                    If Not TypeOf item Is ToolStripControlHost Then item.ToolTipText = Command.Tooltip
                     If TypeOf item Is ToolStripButton Then CType(item, ToolStripButton).Checked = Checked : item.Text = Command.Caption
                     If TypeOf item Is ToolStripMenuItem Then CType(item, ToolStripMenuItem).Checked = Checked : item.Text = Command.Caption
                 Next
