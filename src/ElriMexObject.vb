@@ -203,9 +203,9 @@ Public Class ElriMexObject
 
             ' The foreground window is taken before openProg and given back after it, so focus
             ' returns to the window that had it before the start.
-            ' Without the User32 library (Mono) the handle stays zero and focus is left alone.
+            ' Without User32 (Mono: DLL or entry point missing, both a TypeLoadException) the handle stays zero and focus is left alone.
             Dim mAppHWnd As IntPtr
-            Try : mAppHWnd = GetForegroundWindow() : Catch exU As DllNotFoundException : End Try
+            Try : mAppHWnd = GetForegroundWindow() : Catch exU As TypeLoadException : End Try
 
             _ComObject.TimeOut = ComTimeOut
             mComRes = _ComObject.openProg()

@@ -67,7 +67,7 @@ Public NotInheritable Class cmdComToolHotlink
 
     ''' <summary>
     ''' Selects the first feature of a selectable ElriMex layer within 3 pixels of the click and
-    ''' runs the hotlink on that layer.
+    ''' runs the hotlink on that layer. Without ElriMex layers (the list is Nothing) a click does nothing.
     ''' </summary>
     Public Overrides Sub OnMouseUp(ByVal Button As Integer, ByVal Shift As Integer, ByVal X As Integer, ByVal Y As Integer)
         Dim pMxDoc As IMxDocument = CType(mApplication.Document, IMxDocument)
@@ -76,7 +76,7 @@ Public NotInheritable Class cmdComToolHotlink
         Dim pPoint As IPoint = pView.ScreenDisplay.DisplayTransformation.ToMapPoint(X, Y)
         Dim aTol As Double = Math.Abs(pView.ScreenDisplay.DisplayTransformation.ToMapPoint(X + 3, Y).X - pPoint.X)
         pEnv.PutCoords(pPoint.X - aTol, pPoint.Y - aTol, pPoint.X + aTol, pPoint.Y + aTol)
-        For Each pFLayer As IFeatureLayer In gElriMex.App.SelectableElriMexLayers
+        For Each pFLayer As IFeatureLayer In If(gElriMex.App.SelectableElriMexLayers, New List(Of IFeatureLayer))
             Dim pFilter As ESRI.ArcGIS.Geodatabase.ISpatialFilter = New ESRI.ArcGIS.Geodatabase.SpatialFilterClass
             pFilter.Geometry = pEnv
             Dim pSel As IFeatureSelection = CType(pFLayer, IFeatureSelection)
