@@ -367,7 +367,7 @@ Partial Public Class ElriMexDatabase
                 Dim result As Boolean = False
                 For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)
                     result = db.Queries.findQryWihtCurrentExtent.Count > 0
-                    If result Then Exit Property
+                    If result Then Exit For
                 Next db
                 Return result
             End Get

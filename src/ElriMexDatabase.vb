@@ -223,7 +223,8 @@ Partial Public Class ElriMexDatabase
         Dim aDbADOConnection As String
         Dim xtn As ElriMexConfiguration = ElriMexConfiguration.getElriMexConfiguration
         aDbADOConnection = xtn.GetDbADOConnection(Me.Name)
-        Me._Source = xtn.GetDbSource(Me.Name)
+        ' A user connection (Source 2) is known to no configuration and keeps its source.
+        If Me._Source <> oxModul.elrimexDBSource.USR Then Me._Source = xtn.GetDbSource(Me.Name)
         Me._Config = xtn.GetDbConfig(Me.Name)
         Me._ADOCnn = IIf(aDbADOConnection IsNot Nothing, aDbADOConnection, Me._ADOCnn)
         Me._DbObjectMask = "%"

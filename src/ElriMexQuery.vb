@@ -1011,8 +1011,9 @@ Public Class ElriMexQuery
 
 #Region "ElriMexQuery.Settings"
     ''' <summary>
-    ''' Property grid view of a query. Only SpatialReference is editable and is written back by
-    ''' Apply; everything else is read live from the query or extension settings.
+    ''' Property grid view of a query. SpatialReference, name and SQL are editable and are written back
+    ''' by Apply (name and SQL take effect for extension queries only); everything else is read live
+    ''' from the query or extension settings.
     ''' </summary>
     Public Class Settings
         Implements AGS.CPropertyUI.ICPropertySet
@@ -1099,6 +1100,14 @@ Public Class ElriMexQuery
                 Return _ObjTag.QryName
             End Get
         End Property
+
+        <System.ComponentModel.Category("Query"), System.ComponentModel.DisplayName("Query Name"), _
+            System.ComponentModel.Description("Name of the query (extension queries only)")> _
+        Public Property QueryName() As String
+
+        <System.ComponentModel.Category("Query"), System.ComponentModel.DisplayName("SQL"), _
+            System.ComponentModel.Description("SQL of the query (extension queries only); a new SQL rebuilds the feature class")> _
+        Public Property SQL() As String
 
         <System.ComponentModel.Category("Query"), System.ComponentModel.DisplayName("Typ"), _
             System.ComponentModel.Description("internal Query Typ")> _
@@ -1195,6 +1204,8 @@ Public Class ElriMexQuery
             Me.HasSpatialReference = _ObjTag.HasSpatialReference
             ' Arguments are lower left then upper right: xmin, ymin, xmax, ymax.
             Me._QryExtent = New ocQueryExtent(_ObjTag._QryExtentXmin, _ObjTag._QryExtentYmin, _ObjTag._QryExtentXmax, _ObjTag._QryExtentYmax)
+            Me.QueryName = _ObjTag.Name
+            Me.SQL = _ObjTag.SQL
             Me._IsChanged = False
         End Sub
 
@@ -1202,6 +1213,12 @@ Public Class ElriMexQuery
             ' The query setter may rebuild the feature class and throw; IsChanged then stays
             ' True.
             _ObjTag.SpatialReference = Me.SpatialReference
+            _ObjTag.Name = Me.QueryName
+            Try
+                _ObjTag.SQL = Me.SQL
+            Catch ex As GoQueryUpdateException
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation, ElriMexModule.gElriMex.GetResTitle("dlgTitel_Qry_GeomError", ""))
+            End Try
             Me._IsChanged = False
         End Sub
 
