@@ -122,8 +122,9 @@ Partial Public Class DockWin
         If aItem IsNot Nothing Then aItem.OnDoubleClick(e.Node)
     End Sub
 
-    Private Shared Function ImgList(ByVal aImg As ImgElriMex_16) As Image
-        Return My.Resources.ImgElriMex_16List().Images(aImg)
+    ''' <summary>An image of the tree's image list (made once in InitializeComponent).</summary>
+    Private Function ImgList(ByVal aImg As ImgElriMex_16) As Image
+        Return TVwDatabases.ImageList.Images(aImg)
     End Function
 #End Region
 
