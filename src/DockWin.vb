@@ -117,6 +117,12 @@ Partial Public Class DockWin
         If aItem IsNot Nothing Then aItem.OnClick(e.Node)
     End Sub
 
+    ''' <summary>A right-click selects the node under the mouse at once: under Mono its menu opens before NodeMouseClick.</summary>
+    Private Sub TVwDatabases_MouseDown(ByVal sender As Object, ByVal e As MouseEventArgs) Handles TVwDatabases.MouseDown
+        Dim aNode As TreeNode = TVwDatabases.GetNodeAt(e.Location)
+        If e.Button = MouseButtons.Right AndAlso aNode IsNot Nothing Then TVwDatabases.SelectedNode = aNode
+    End Sub
+
     Private Sub TVwDatabases_NodeMouseDoubleClick(ByVal sender As Object, ByVal e As TreeNodeMouseClickEventArgs) Handles TVwDatabases.NodeMouseDoubleClick
         Dim aItem As IElriMexTreeNode = TryCast(e.Node.Tag, IElriMexTreeNode)
         If aItem IsNot Nothing Then aItem.OnDoubleClick(e.Node)

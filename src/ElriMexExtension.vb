@@ -314,8 +314,13 @@ Public NotInheritable Class ElriMexExtension
         Return Path.Combine(Path.GetDirectoryName(pAssembly.Location), String.Format("{0}.{1}.chm", pAssembly.GetName.Name, ElriMexXtn.ocSettings.GetSelf.XtnLanguage))
     End Function
 
+    ''' <summary>The settings' language; the default language for a value that is no culture.</summary>
     Private Function GetResCulture() As Globalization.CultureInfo
-        Return Globalization.CultureInfo.GetCultureInfo(ElriMexXtn.ocSettings.GetSelf.XtnLanguage)
+        Try
+            Return Globalization.CultureInfo.GetCultureInfo(ElriMexXtn.ocSettings.GetSelf.XtnLanguage)
+        Catch ex As Globalization.CultureNotFoundException
+            Return Globalization.CultureInfo.InvariantCulture
+        End Try
     End Function
 
     ''' <summary>
@@ -401,9 +406,11 @@ Public NotInheritable Class ElriMexExtension
                 Return _ElriMexAF
             End Get
             Set(ByVal value As String)
-                ' IsElriMexRoot turns a file into its folder and refuses a folder without
-                ' elrimex.ini with a message.
-                If ElriMexConfiguration.IsElriMexRoot(value) Then _ElriMexAF = value
+                ' IsElriMexRoot refuses a folder without elrimex.ini with a message. The value is
+                ' kept as typed, since Mono's grid takes back a value the setter changed; Apply
+                ' turns it into the folder.
+                Dim aRoot As String = value
+                If ElriMexConfiguration.IsElriMexRoot(aRoot) Then _ElriMexAF = value
             End Set
         End Property
 
@@ -531,6 +538,7 @@ Public NotInheritable Class ElriMexExtension
             mSet.QryMinScale = Me._QryMinScale
             mSet.QryExtentType = Me._QryExtent
             mSet.SpatialReference = Me._SpatialReference
+            ElriMexConfiguration.IsElriMexRoot(Me._ElriMexAF)
             If Me._ElriMexAF <> ElriMexConfiguration.getElriMexConfiguration.ElriMexAFolder Then _ObjTag.SetElriMexAFolder(Me._ElriMexAF)
             ElriMexXtn.ocSettings.SaveUserFile()
             _IsChanged = False

@@ -118,7 +118,7 @@ Partial Public Class ElriMexObject
             End Set
         End Property
 
-        Friend ReadOnly Property Text() As String
+        Public ReadOnly Property Text() As String
             Get
                 Return _Text
             End Get

@@ -53,6 +53,7 @@ Public Class Logging
 
                 Case Else
                     For Each lMsg In lLst
+                        Debug.WriteLine(lMsg)
                     Next
 
             End Select

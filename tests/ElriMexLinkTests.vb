@@ -240,6 +240,9 @@ Public Class ElriMexLinkTests
         Assert.Equal({&H11, &H12, &H13, &H14, &H15, &H16, &H25, &H23, &H24}, aTools.Select(Function(t) t.Desc))
         Assert.Equal("comToolName_0023", aTools(7).Name)
         Assert.Equal(gElriMex.GetResTerm("comToolText_0023"), aTools(7).Text)
+        ' The tools combo shows each tool's text.
+        Dim aCbo As System.Windows.Forms.ComboBox = CType(GetType(cboComTools).GetField("_mCbo", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(cboComTools.GetCboComTools), System.Windows.Forms.ComboBox)
+        Assert.Equal(aTools.Select(Function(t) t.Text), aTools.Select(Function(t) aCbo.GetItemText(t)))
         Assert.Equal({"Hotlink Tool", "Hotlink Tool", "Hotlink Tool", "Hotlink Tool", "Hotlink Tool", "Hotlink Tool", "Selection Tool", "Selection Tool", "Selection Tool"},
                      aTools.Select(Function(t) t.Group))
         ' Selection commands take tools with the ToolSelection flag, hotlink commands those with ToolHotlink.

@@ -61,6 +61,46 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub SettingsForm_RootTypedIntoTheGridIsStoredByOk()
+        Dim aApp As ArcMap.MxApplication = Host.App
+        Dim aSaved As Byte() = File.ReadAllBytes(ocSettings.GetSelf.UserFile)
+        Dim aOldRoot As String = ElriMexConfiguration.getElriMexConfiguration.ElriMexAFolder
+        Dim aRoot As String = TempDir()
+        File.WriteAllText(Path.Combine(aRoot, "elrimex.ini"), "[Database]" & vbCrLf & "UserADODataBases=false")
+        Dim aFrm As ElriMexFrmProperty = gElriMex.FrmProp
+        Dim aApplyEnabled As Boolean
+        Try
+            Using aTimer As New System.Windows.Forms.Timer With {.Interval = 50}
+                AddHandler aTimer.Tick,
+                    Sub()
+                        If Not aFrm.Visible Then Return
+                        aTimer.Stop()
+                        ' The cell selected and typed without the trailing separator; the grid's own entry sets it as Enter does.
+                        Dim aItem As System.Windows.Forms.GridItem = aFrm.PGrid.SelectedGridItem
+                        Do While aItem.Parent IsNot Nothing : aItem = aItem.Parent : Loop
+                        aItem = aItem.GridItems.Cast(Of System.Windows.Forms.GridItem).SelectMany(Function(c) c.GridItems.Cast(Of System.Windows.Forms.GridItem)).Single(Function(i) i.Label = "ElriMex Root")
+                        aItem.Select()
+                        aItem.GetType.GetMethod("SetValue", {GetType(Object), GetType(String).MakeByRefType}).Invoke(aItem, {aRoot, Nothing})
+                        aApplyEnabled = aFrm.BtnApply.Enabled
+                        aFrm.BtnOk.PerformClick()
+                    End Sub
+                aTimer.Start()
+                aFrm.ShowPropSet(New ElriMexExtension.Settings(gElriMex))
+            End Using
+            Assert.True(aApplyEnabled)
+            Assert.Equal(aRoot & Path.DirectorySeparatorChar, ElriMexConfiguration.getElriMexConfiguration.ElriMexAFolder)
+            ocSettings.GetSelf.Reload()
+            Assert.Equal(aRoot & Path.DirectorySeparatorChar, ocSettings.GetSelf.XtnElriMexAF)
+        Finally
+            Dim aBack As New ElriMexExtension.Settings(gElriMex)
+            aBack.ElriMexRoot = aOldRoot
+            aBack.Apply()
+            RestoreUserConfig(aSaved)
+            Directory.Delete(aRoot, True)
+        End Try
+    End Sub
+
+    <Fact>
     Public Sub ConfigFile_SavedLoadedSavedAndResetKeepTheSharedSettings()
         Dim aApp As ArcMap.MxApplication = Host.App
         Dim aSet As ocSettings = ocSettings.GetSelf
@@ -122,6 +162,19 @@ Public Class SettingsTests
             aSet.XtnLanguage = "de"
             Dim aDll As String = GetType(ElriMexExtension).Assembly.Location
             Assert.Equal(Path.Combine(Path.GetDirectoryName(aDll), "ArcMapClassElriMex.de.chm"), gElriMex.GetResHelp)
+        Finally
+            aSet.XtnLanguage = aLanguage
+        End Try
+    End Sub
+
+    <Fact>
+    Public Sub Terms_OfALanguageThatIsNoCultureComeInTheDefaultLanguage()
+        Dim aApp As ArcMap.MxApplication = Host.App
+        Dim aSet As ocSettings = ocSettings.GetSelf
+        Dim aLanguage As String = aSet.XtnLanguage
+        Try
+            aSet.XtnLanguage = "english"
+            Assert.Equal("ElriMex Extension Settings", gElriMex.GetResTerm("xtnPropTitle"))
         Finally
             aSet.XtnLanguage = aLanguage
         End Try

@@ -24,7 +24,7 @@ Namespace My
 
         <Global.System.Configuration.UserScopedSettingAttribute(), _
          Global.System.Diagnostics.DebuggerNonUserCodeAttribute(), _
-         Global.System.Configuration.DefaultSettingValueAttribute("AGS")> _
+         Global.System.Configuration.DefaultSettingValueAttribute("ElriMexXtn")> _
         Public Property appPrefix() As String
             Get
                 Return CType(Me("appPrefix"), String)
