@@ -1,7 +1,8 @@
 ' Stand-in for the host program (ArcMap): loads the plug-in ArcMapClassElriMex.dll and runs its ComRegisterFunctions
 ' as registration would (they fill the category registry of the ArcObjects stand-in), starts the registered
-' extensions, builds the registered toolbars and menus, hosts the registered dockable windows, shows the focus map as
-' a layer list with a plain map view for tools, and keeps the layers and the extensions' streams in a document file.
+' extensions, builds the registered toolbars and menus and a menu "Commands" of the registered commands no bar holds,
+' hosts the registered dockable windows, shows the focus map as a layer list with a plain map view for tools, and
+' keeps the layers and the extensions' streams in a document file.
 ' Start: mono ArcMap.exe [document] [--exit-after-start]   (under xvfb-run -a where no display exists)
 Imports System.Globalization
 Imports System.IO
@@ -120,6 +121,14 @@ Namespace ArcMap
                     mMenu.Items.Add(mnu)
                 End If
             Next
+            ' The registered commands that no bar holds, as the user would place them through Customize.
+            Dim loose As Guid() = CategoryRegistry.Members("MxCommands").Where(Function(g) Not mCommands.Keys.Any(Function(t) t.GUID = g)).ToArray()
+            If loose.Length > 0 Then
+                Dim mnu As New ToolStripMenuItem("Commands")
+                AddItems(mnu.DropDownItems, loose.Length, Sub(pos, def) def.ID = loose(pos).ToString("B"), False)
+                mBars.Add(mnu)
+                mMenu.Items.Add(mnu)
+            End If
             Controls.Add(mMenu)
             MainMenuStrip = mMenu
             If docPath Is Nothing Then NewDocument() Else OpenDocument(docPath)

@@ -109,8 +109,9 @@ Namespace ESRI.ArcGIS.Display
         End Function
         Public Sub FromMapPoint(ByVal mapPoint As IPoint, ByRef X As Integer, ByRef Y As Integer) Implements IDisplayTransformation.FromMapPoint
             If mPixel <= 0 Then X = 0 : Y = 0 : Exit Sub
-            X = CInt(Math.Round((mapPoint.X - mCX) / mPixel + (mFrame.left + mFrame.right) / 2))
-            Y = CInt(Math.Round((mCY - mapPoint.Y) / mPixel + (mFrame.top + mFrame.bottom) / 2))
+            ' A far point is clamped to a million pixels off the frame, which Integer and the drawing still take.
+            X = CInt(Math.Max(-1000000.0, Math.Min(1000000.0, Math.Round((mapPoint.X - mCX) / mPixel + (mFrame.left + mFrame.right) / 2))))
+            Y = CInt(Math.Max(-1000000.0, Math.Min(1000000.0, Math.Round((mCY - mapPoint.Y) / mPixel + (mFrame.top + mFrame.bottom) / 2))))
         End Sub
     End Class
 End Namespace
