@@ -20,6 +20,15 @@ Public Class SettingsTests
         ocSettings.GetSelf.Reload()
     End Sub
 
+    ''' <summary>Sets the old root again as the settings form does, puts user.config back and deletes the test's root.</summary>
+    Private Shared Sub RestoreRoot(ByVal aOldRoot As String, ByVal aSaved As Byte(), ByVal aRoot As String)
+        Dim aBack As New ElriMexExtension.Settings(gElriMex)
+        aBack.ElriMexRoot = aOldRoot
+        aBack.Apply()
+        RestoreUserConfig(aSaved)
+        Directory.Delete(aRoot, True)
+    End Sub
+
     <Fact>
     Public Sub Settings_ApplyWritesUserConfigAndAReloadReadsItBack()
         Dim aApp As ArcMap.MxApplication = Host.App
@@ -52,11 +61,7 @@ Public Class SettingsTests
             Assert.Equal(aRoot & Path.DirectorySeparatorChar, aSet.XtnElriMexAF)
             Assert.Equal(45, New ElriMexExtension.Settings(gElriMex).ComTimeOut)
         Finally
-            Dim aBack As New ElriMexExtension.Settings(gElriMex)
-            aBack.ElriMexRoot = aOldRoot
-            aBack.Apply()
-            RestoreUserConfig(aSaved)
-            Directory.Delete(aRoot, True)
+            RestoreRoot(aOldRoot, aSaved, aRoot)
         End Try
     End Sub
 
@@ -92,11 +97,7 @@ Public Class SettingsTests
             ocSettings.GetSelf.Reload()
             Assert.Equal(aRoot & Path.DirectorySeparatorChar, ocSettings.GetSelf.XtnElriMexAF)
         Finally
-            Dim aBack As New ElriMexExtension.Settings(gElriMex)
-            aBack.ElriMexRoot = aOldRoot
-            aBack.Apply()
-            RestoreUserConfig(aSaved)
-            Directory.Delete(aRoot, True)
+            RestoreRoot(aOldRoot, aSaved, aRoot)
         End Try
     End Sub
 
