@@ -37,9 +37,11 @@ Public NotInheritable Class ElriMexCommand
     Public Sub New()
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension
         m_category = "ElriMex"
-        m_caption = xtn.GetResTerm("ElriMexCommand_Caption")
-        m_message = xtn.GetResTerm("ElriMexCommand_Message")
-        m_toolTip = xtn.GetResTerm("ElriMexCommand_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("ElriMexCommand_Caption")
+            m_message = xtn.GetResTerm("ElriMexCommand_Message")
+            m_toolTip = xtn.GetResTerm("ElriMexCommand_ToolTip")
+        End If
         m_name = "ElriMex_ElriMexCommand"
         Try
             m_bitmap = My.Resources.ElriMexCommand_16

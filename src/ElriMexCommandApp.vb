@@ -93,7 +93,7 @@ Public NotInheritable Class ElriMexCommandApp
             ' The extension is looked up again on each query if OnCreate could not get it, so the
             ' button becomes usable once the extension is available.
             If mGdExtension Is Nothing Then mGdExtension = ElriMexExtension.GetElriMexExtension()
-            If Not mGdExtension Is Nothing AndAlso mGdExtension.State = esriExtensionState.esriESEnabled Then
+            If m_enabled AndAlso Not mGdExtension Is Nothing AndAlso mGdExtension.State = esriExtensionState.esriESEnabled Then
                 Return True
             Else
                 Return False

@@ -32,14 +32,16 @@ Public NotInheritable Class cmdXtnConf
     Public Sub New()
 
 
-        ' The captions come from the extension's resource terms, so the extension must already be
-        ' reachable when the framework builds the command.
+        ' The captions come from the extension's resource terms; a command the framework builds
+        ' before the extension is there has none.
         Dim gdExtension As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConf_Caption")
-        MyBase.m_message = gdExtension.GetResTerm("cmdXtnConf_Message")
-        MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConf_ToolTip")
+        If gdExtension IsNot Nothing Then
+            MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConf_Caption")
+            MyBase.m_message = gdExtension.GetResTerm("cmdXtnConf_Message")
+            MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConf_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnConf"
 
         ' A missing bitmap is only traced; the command is still created, just without an icon.
@@ -95,9 +97,11 @@ Public NotInheritable Class cmdXtnConfOpen
         m_toolTip = "Config-File load"
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfOpen_Caption")
-        MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfOpen_Message")
-        MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfOpen_ToolTip")
+        If gdExtension IsNot Nothing Then
+            MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfOpen_Caption")
+            MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfOpen_Message")
+            MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfOpen_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnConfOpen"
 
         Try
@@ -164,9 +168,11 @@ Public NotInheritable Class cmdXtnConfReset
         m_toolTip = "Config-File reset"
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfReset_Caption")
-        MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfReset_Message")
-        MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfReset_ToolTip")
+        If gdExtension IsNot Nothing Then
+            MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfReset_Caption")
+            MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfReset_Message")
+            MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfReset_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnConfReset"
 
         Try
@@ -244,9 +250,11 @@ Public NotInheritable Class cmdXtnConfSave
         m_toolTip = "Config-File save"
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfSave_Caption")
-        MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfSave_Message")
-        MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfSave_ToolTip")
+        If gdExtension IsNot Nothing Then
+            MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfSave_Caption")
+            MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfSave_Message")
+            MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfSave_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnConfSave"
 
         Try
@@ -322,9 +330,11 @@ Public NotInheritable Class cmdXtnConfSaveAs
         m_toolTip = "Config-File save as..."
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfSaveAs_Caption")
-        MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfSaveAs_Message")
-        MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfSaveAs_ToolTip")
+        If gdExtension IsNot Nothing Then
+            MyBase.m_caption = gdExtension.GetResTerm("cmdXtnConfSaveAs_Caption")
+            MyBase.m_message = gdExtension.GetResTerm("cmdXtnConfSaveAs_Message")
+            MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfSaveAs_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnConfSaveAs"
 
         Try

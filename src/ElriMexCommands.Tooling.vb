@@ -70,9 +70,11 @@ Public NotInheritable Class cmdXtnHelp
         mGdExtension = ElriMexExtension.GetElriMexExtension()
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnHelp_Caption")
-        MyBase.m_message = mGdExtension.GetResTerm("cmdXtnHelp_Message")
-        MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnHelp_ToolTip")
+        If mGdExtension IsNot Nothing Then
+            MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnHelp_Caption")
+            MyBase.m_message = mGdExtension.GetResTerm("cmdXtnHelp_Message")
+            MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnHelp_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnHelp"
 
         Try
@@ -169,9 +171,11 @@ Public NotInheritable Class cmdXtnInfo
         mGdExtension = ElriMexExtension.GetElriMexExtension()
 
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnInfo_Caption")
-        MyBase.m_message = mGdExtension.GetResTerm("cmdXtnInfo_Message")
-        MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnInfo_ToolTip")
+        If mGdExtension IsNot Nothing Then
+            MyBase.m_caption = mGdExtension.GetResTerm("cmdXtnInfo_Caption")
+            MyBase.m_message = mGdExtension.GetResTerm("cmdXtnInfo_Message")
+            MyBase.m_toolTip = mGdExtension.GetResTerm("cmdXtnInfo_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnInfo"
 
         Try
@@ -202,16 +206,17 @@ Public NotInheritable Class cmdXtnInfo
     End Sub
 
     Public Overrides Sub OnClick()
-        ' A new form is created on each click and shown modally.
-        Dim frmGDInfo As New frmXtnInfo
+        ' A new form is created on each click, shown modally and disposed when closed.
+        Using frmGDInfo As New frmXtnInfo
 
-        With frmGDInfo
-            ' Trim removes leading and trailing dots from the caption, so "About..." becomes
-            ' "About".
-            .Text = Me.Caption.Trim("."c)
-            .StartPosition = FormStartPosition.CenterParent
-            .ShowDialog()
-        End With
+            With frmGDInfo
+                ' Trim removes leading and trailing dots from the caption, so "About..." becomes
+                ' "About".
+                .Text = Me.Caption.Trim("."c)
+                .StartPosition = FormStartPosition.CenterParent
+                .ShowDialog()
+            End With
+        End Using
 
     End Sub
 
@@ -248,9 +253,11 @@ Public NotInheritable Class cmdXtnSupport
     Public Sub New()
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = xtn.GetResTerm("cmdXtnSupport_Caption")
-        MyBase.m_message = xtn.GetResTerm("cmdXtnSupport_Message")
-        MyBase.m_toolTip = xtn.GetResTerm("cmdXtnSupport_ToolTip")
+        If xtn IsNot Nothing Then
+            MyBase.m_caption = xtn.GetResTerm("cmdXtnSupport_Caption")
+            MyBase.m_message = xtn.GetResTerm("cmdXtnSupport_Message")
+            MyBase.m_toolTip = xtn.GetResTerm("cmdXtnSupport_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdXtnSupport"
         Try
             MyBase.m_bitmap = My.Resources.cmdXtnSupport_16

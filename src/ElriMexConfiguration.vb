@@ -84,7 +84,8 @@ Public Class ElriMexConfiguration
                     MsgBox(strElriMexIniFile & " nicht gefunden!", MsgBoxStyle.Exclamation)
                 End Try
             End If
-            _ElriMexIniAltered = _ElriMexIniAltered Or _ElriMexIniFailure Or _ElriMexAFolder <> strElriMexIniFile Or _ElriMexIniText = strElriMexIniText
+            ' String.Equals, not "<>": the first set of a new instance (Nothing to "") counts as a change.
+            _ElriMexIniAltered = _ElriMexIniAltered Or _ElriMexIniFailure Or Not String.Equals(_ElriMexAFolder, value) Or Not String.Equals(_ElriMexIniText, strElriMexIniText)
             _ElriMexAFolder = value
             _ElriMexIniText = strElriMexIniText
             If _ElriMexIniAltered Then

@@ -163,6 +163,11 @@ Partial Public Class ElriMexDatabase
         Me._Name = Name
         Me._Source = Source
         Me._QryExtent = oxModul.elrimexQueryExtentType4DB.ParentExtent
+        ' A connection object that is not a string is ignored, so _ADOCnn stays empty unless the
+        ' configuration supplies one. It is set first, as the name may come from it.
+        If TypeOf ADOConnection Is String Then
+            Me._ADOCnn = CStr(ADOConnection)
+        End If
 
         ' An empty name falls back to the data source file name without extension, and then to
         ' "New Connection".
@@ -183,11 +188,6 @@ Partial Public Class ElriMexDatabase
                 cnt += 1
                 Me._Name = String.Format("{0} ({1})", BasisName, cnt)
             Loop
-        End If
-        ' A connection object that is not a string is ignored, so _ADOCnn stays empty unless the
-        ' configuration supplies one.
-        If TypeOf ADOConnection Is String Then
-            Me._ADOCnn = CStr(ADOConnection)
         End If
         Me.Initialize()
     End Sub
@@ -351,13 +351,13 @@ Partial Public Class ElriMexDatabase
                                          vbCrLf, SaveDBConfig, Me.mSqlSettings(1))
         End If
         Dim idx As Integer
-        ' DbTyp depends on the provider of a connection that has been built and is NoValue before
-        ' that. So idx is 0 unless an Oracle connection has been opened.
+        ' Every owner slot ends in the "." that InitializeSqlSettings adds, whatever the database
+        ' type, so one character is cut off for each.
         Select Case Me.DbTyp
             Case EnumDbTyp.MSDAORA, EnumDbTyp.OraOLEDB, EnumDbTyp.Oracle
                 idx = 1
             Case Else
-                idx = 0
+                idx = 1
         End Select
         If mSqlSettings(2) = mSqlSettings(3) Then
             If mSqlSettings(2) <> "" Then
@@ -788,7 +788,7 @@ Partial Public Class ElriMexDatabase
         Dim geoState As EnumState
         geoState = aState
         geoState = geoState And &HFFFFFFFF
-        If (geoState And EnumState.DbsUsed) <> 0 AndAlso (Not (Me._State And EnumState.DbsUsed)) <> 0 Then
+        If (geoState And EnumState.DbsUsed) <> 0 AndAlso (Me._State And EnumState.DbsUsed) = 0 Then
             ' Favorite is used
             Me.SetDirty()
             Me.SetXtnID(EnumState.DbsUsed)
@@ -893,9 +893,9 @@ Partial Public Class ElriMexDatabase
         If Object.Equals(ObjA, ObjB) Then
             result = ElriMexDatabaseComparison.SameObjects
         ElseIf ADOConnectionEquals(ObjA, ObjB) Then
-            If (Not (ObjA.State And ElriMexDatabase.EnumState.DbsUsed)) <> 0 Then
+            If (ObjA.State And ElriMexDatabase.EnumState.DbsUsed) = 0 Then
                 result = ElriMexDatabaseComparison.ObjA_DuplicateFavorit
-            ElseIf (Not (ObjB.State And ElriMexDatabase.EnumState.DbsUsed)) <> 0 Then
+            ElseIf (ObjB.State And ElriMexDatabase.EnumState.DbsUsed) = 0 Then
                 result = ElriMexDatabaseComparison.ObjB_DuplicateFavorit
             Else
                 result = ElriMexDatabaseComparison.Duplicates
@@ -1405,7 +1405,7 @@ Partial Public Class ElriMexDatabase
 
     ''' <summary>
     ''' Merges types into _GenTypes. An entry already present, by the type's own equality, is
-    ''' overwritten rather than duplicated. Errors are swallowed and leave whatever was read so far.
+    ''' overwritten rather than duplicated. Errors are logged and leave whatever was read so far.
     ''' </summary>
     Private Sub readDBGenTypes(ByVal aKind As ElriMexGenTypeEnum)
         Dim aCmd As IDbCommand
@@ -1435,10 +1435,11 @@ Partial Public Class ElriMexDatabase
                 End If
 
             End While
-            aRec.Dispose()
-            aCmd.Dispose()
         Catch exp0 As Exception
+            gElriMex.Log.Critical(String.Format("ElriMexDatabase.readDBGenTypes({0})", aKind), aSql, exp0.Message, exp0.StackTrace)
         Finally
+            If aRec IsNot Nothing Then aRec.Dispose()
+            If aCmd IsNot Nothing Then aCmd.Dispose()
         End Try
     End Sub
 
@@ -1813,7 +1814,7 @@ Partial Public Class ElriMexDatabase
     ''' <summary>
     ''' Returns the INVIDs of locations linked to the given INVIDs. Keys are quoted with doubled
     ''' single quotes, e.g. a and b'c give 'a','b''c'. With no matching rows, the result is a
-    ''' one-element array holding an empty string.
+    ''' one-element array holding an empty string; a failed read gives an empty array.
     ''' </summary>
     Friend Function ReadDbLocINVID(ByVal ParamArray aINVIDs() As String) As String()
         Dim sqlKeys As String = Nothing
@@ -1848,12 +1849,15 @@ Partial Public Class ElriMexDatabase
                 strRslts = Nothing
             Finally
                 dbRead.Dispose()
+                dbCmd.Dispose()
             End Try
         Catch ex As Exception
             gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", "xxxx"), ex.Message, ex.StackTrace)
+            If dbCmd IsNot Nothing Then dbCmd.Dispose()
             strRslts = Nothing
         End Try
-        strKeys = strRslts.Split(",")
+        ' A failed read gives no keys.
+        strKeys = If(strRslts Is Nothing, New String() {}, strRslts.Split(","))
         Return strKeys
     End Function
     ''' <summary>
@@ -1894,12 +1898,15 @@ Partial Public Class ElriMexDatabase
                 strRslts = Nothing
             Finally
                 dbRead.Dispose()
+                dbCmd.Dispose()
             End Try
         Catch ex As Exception
             gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", "xxxx"), ex.Message, ex.StackTrace)
+            If dbCmd IsNot Nothing Then dbCmd.Dispose()
             strRslts = Nothing
         End Try
-        strKeys = strRslts.Split(",")
+        ' A failed read gives no keys.
+        strKeys = If(strRslts Is Nothing, New String() {}, strRslts.Split(","))
         Return strKeys
     End Function
 

@@ -74,7 +74,7 @@ Public Class ElriMexObject
 
     Private Declare Function SetForegroundWindow Lib "User32" (ByVal hWnd As IntPtr) As Boolean
 
-    Private Declare Function ShowWindow Lib "User32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Long) As Boolean
+    Private Declare Function ShowWindow Lib "User32" (ByVal hWnd As IntPtr, ByVal nCmdShow As Integer) As Boolean
 
 #End Region
 
@@ -120,8 +120,8 @@ Public Class ElriMexObject
 
         mComRes = New List(Of Dictionary(Of String, String))
         ' \S+ allows no spaces, so "[My Sec]" is not a section header and is tested as a key/value
-        ' line instead.
-        mRegexSection = New Regex("(\s*)\[(?<sec>\S+)\](\s*)")
+        ' line instead; the header is the whole line, so "X=[a]" is a key/value line.
+        mRegexSection = New Regex("^(\s*)\[(?<sec>\S+)\](\s*)$")
         ' The key must consist of word characters. The value is everything after the first "=",
         ' including trailing blanks, because .+ is greedy and the trailing \s* can match nothing.
         mRegexKeyVal = New Regex("(\s*)(?<key>\w+)(\s*)=(\s*)(?<val>.+)(\s*)")
@@ -572,9 +572,8 @@ Public Class ElriMexObject
 
             If aQry.Database.ConfigUniqueLocationID = 1 Then
                 mParentNode = "DatabaseQueries"
-                ' "hh" is the 12-hour clock, so the same time in the morning and in the afternoon
-                ' gives the same string.
-                mPrjID = ElriMexXtn.ocSettings.AppPrefix & Now.ToString("yyyyMMddhhmmss")
+                ' "HH" is the 24-hour clock, so the morning and the afternoon differ.
+                mPrjID = ElriMexXtn.ocSettings.AppPrefix & Now.ToString("yyyyMMddHHmmss")
             Else
                 mParentNode = "ProjectQueries"
                 mPrjID = aPRJID
@@ -633,7 +632,7 @@ Public Class ElriMexObject
         Dim mMsg As String
         Dim mArrInvIDs() As String
         Dim mArrObjIDs() As String
-        Dim mInvIDs As String
+        Dim mInvIDs As String = ""
         Dim mFKey As FKey
 
         Try
@@ -656,7 +655,7 @@ Public Class ElriMexObject
             End Select
 
             For Each mFKey In aKeyList
-                ' The list starts as Nothing, which formats as empty. The leading comma is trimmed
+                ' The list starts empty. The leading comma is trimmed
                 ' afterwards. Example: "A", "B" gives ",A,B" and then {"A","B"}. An empty key list
                 ' yields one empty ID, and an InvID containing a comma becomes two IDs.
                 mInvIDs = String.Format("{0}{1}{2}", mInvIDs, ",", mFKey.InvID)
@@ -967,7 +966,7 @@ Public Class ElriMexObject
 
     ''' <summary>
     ''' Returns the first linked layer, in map order, that has at least one selected feature, or
-    ''' Nothing. With no linked layers the list is Nothing and the Count access below throws.
+    ''' Nothing, also when there are no linked layers.
     ''' </summary>
     Friend Function GetTopMostElriMexLayerWithSelection(ByRef pMap As ESRI.ArcGIS.Carto.IMap) As ESRI.ArcGIS.Carto.IFeatureLayer
         Dim vFeatureLayer As ESRI.ArcGIS.Carto.IFeatureLayer
@@ -982,6 +981,7 @@ Public Class ElriMexObject
         Dim vFElriMexLayers As List(Of IFeatureLayer)
 
         vFElriMexLayers = Me.SelectableElriMexLayers
+        If vFElriMexLayers Is Nothing Then Return Nothing
 
         UID = New ESRI.ArcGIS.esriSystem.UID
         UID.Value = "{E156D7E5-22AF-11D3-9F99-00C04F6BC78E}" 'IFeatureLayer

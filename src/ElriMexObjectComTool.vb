@@ -287,6 +287,13 @@ Partial Public Class ElriMexObject
         End Function
 
         ''' <summary>
+        ''' A value for a text that String.Format fills once more: its braces doubled.
+        ''' </summary>
+        Protected Shared Function FormatLiteral(ByVal aValue As Object) As String
+            Return Convert.ToString(aValue).Replace("{", "{{").Replace("}", "}}")
+        End Function
+
+        ''' <summary>
         ''' Returns one key per selected feature, in cursor order. mQry must be set first because it
         ''' supplies the field names. IDs whose fields are absent stay Nothing.
         ''' </summary>
@@ -353,7 +360,7 @@ Partial Public Class ElriMexObject
 
                 i_Feature = o_FeatureCursor.NextFeature
             End While
-
+            AGS.agsCommon.Release(o_FeatureCursor)
 
             Return mLstFKey
         End Function

@@ -75,8 +75,9 @@ Partial Public Class ElriMexObject
 #Region "Class ComToolGetImage Funcs/Subs ..."
 
         ''' <summary>
-        ''' Any failure ends silently in the empty catch, including an empty selection or a
-        ''' cancelled dialog. Files fetched so far stay on disk, and the result is always 0.
+        ''' An empty selection (with its message) and a cancelled dialog end without images; any
+        ''' other failure ends in a message box. Files fetched so far stay on disk, and the result
+        ''' is always 0.
         ''' </summary>
         Friend Overrides Function Execute(ByRef aFLayer As ESRI.ArcGIS.Carto.IFeatureLayer) _
                         As Integer
@@ -103,7 +104,7 @@ Partial Public Class ElriMexObject
                 If mKeyList.Count = 0 Then
                     MsgBox(gElriMex.GetResTerm("comToolMsg_0020001"), _
                            vbExclamation + vbOKOnly, gElriMex.GetResTitle(, Me.Text))
-                    Throw New ApplicationException("Exception Occured")
+                    Return 0
                 End If
 
                 AGSa.FindGeoTransformation(mMap, aFLayer, aDirection, aGeoTrans)
@@ -123,7 +124,8 @@ Partial Public Class ElriMexObject
                 mFrmCTGetImage.Top = mPosition.Top
                 If System.Windows.Forms.DialogResult.OK = mFrmCTGetImage.ShowDialog Then
                 Else
-                    Throw New ApplicationException("Exception Occured")
+                    mFrmCTGetImage.Dispose()
+                    Return 0
                 End If
                 mFrmCTGetImage.Dispose()
 
@@ -138,8 +140,8 @@ Partial Public Class ElriMexObject
                 '* Get Images
                 mCnt = 0
                 ' A template: {0} is the InvID, {1} the output file, {2} the hash and {3} the
-                ' registry handle, filled per object in GetImage. A brace in the layout, database
-                ' name or password breaks that second String.Format.
+                ' registry handle, filled per object in GetImage. The values in it have their
+                ' braces doubled for that second String.Format.
                 Dim mParamStr As String = CType(ComParamsBuild(), String)
                 For Each mFKey As FKey In mKeyList
                     ' Tag receives the file path, or the raw result when no temp folder is used.
@@ -173,8 +175,8 @@ Partial Public Class ElriMexObject
                             mSR = mFKey.Project(mQry.SpatialReference, mMap.SpatialReference)
                         Next
                     Else
-                        Dim pPjCSTarget As IProjectedCoordinateSystem5
-                        Dim pPjCSSource As IProjectedCoordinateSystem5
+                        Dim pPjCSTarget As ISpatialReference
+                        Dim pPjCSSource As ISpatialReference
                         pPjCSTarget = mMap.SpatialReference
                         pPjCSSource = mQry.SpatialReference
 
@@ -199,6 +201,7 @@ Partial Public Class ElriMexObject
                 mMxDoc.ActiveView.Refresh()
 
             Catch ex As Exception
+                MsgBox(ex.Message, MsgBoxStyle.Exclamation + MsgBoxStyle.OkOnly, gElriMex.GetResTitle(, Me.Text))
             End Try
 
             Return 0
@@ -216,15 +219,15 @@ Partial Public Class ElriMexObject
             mParams = "[Params]"
             mParams &= String.Format( _
             "{0}EXECUTE={1}{0}LAYOUT={2}{0}PageNumber={3}{0}Scale={4}{0}VersionName={5}", _
-                vbNewLine, "ProducePortalImage", Me.Layout, ParamGlxPageNo, _
-                ParamGlxScale, ParamGlxVersion, "{1}")
+                vbNewLine, "ProducePortalImage", FormatLiteral(Me.Layout), ParamGlxPageNo, _
+                FormatLiteral(ParamGlxScale), FormatLiteral(ParamGlxVersion), "{1}")
             mParams += IIf(mTmpDir = "", "", _
                                     String.Format("{0}OutFileName={1}", vbNewLine, "{1}"))
             mParams += String.Format("{0}ArcElriMex={1}", vbNewLine, "{2}")
 
             mParams &= String.Format( _
                 "{0}[Database]{0}Name={1}{0}Username={2}{0}Password={3}", _
-                    vbNewLine, mQry.Database.Name, mQry.Database.AppUsr, mQry.Database.AppPwd)
+                    vbNewLine, FormatLiteral(mQry.Database.Name), FormatLiteral(mQry.Database.AppUsr), FormatLiteral(mQry.Database.AppPwd))
 
             '*Objects
             mParams += String.Format("{0}[Objects]{0}ObjectID1={1}", vbNewLine, "{0}")

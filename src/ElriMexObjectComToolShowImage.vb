@@ -79,15 +79,15 @@ Partial Public Class ElriMexObject
             mParams = "[Params]"
             mParams &= String.Format( _
             "{0}EXECUTE={1}{0}LAYOUT={2}{0}PageNumber={3}{0}Scale={4}{0}VersionName={5}", _
-                vbNewLine, "ProducePortalImage", Me.Layout, ParamGlxPageNo, _
-                ParamGlxScale, ParamGlxVersion, "{1}")
+                vbNewLine, "ProducePortalImage", FormatLiteral(Me.Layout), ParamGlxPageNo, _
+                FormatLiteral(ParamGlxScale), FormatLiteral(ParamGlxVersion), "{1}")
             mParams += IIf(mTmpDir = "", "", _
                                     String.Format("{0}OutFileName={1}", vbNewLine, "{1}"))
             mParams += String.Format("{0}ArcElriMex={1}", vbNewLine, "{2}")
 
             mParams &= String.Format( _
                 "{0}[Database]{0}Name={1}{0}Username={2}{0}Password={3}", _
-                    vbNewLine, mQry.Database.Name, mQry.Database.AppUsr, mQry.Database.AppPwd)
+                    vbNewLine, FormatLiteral(mQry.Database.Name), FormatLiteral(mQry.Database.AppUsr), FormatLiteral(mQry.Database.AppPwd))
 
             '*Objects
             mParams += String.Format("{0}[Objects]{0}ObjectID1={1}", vbNewLine, "{0}")
@@ -154,15 +154,18 @@ Partial Public Class ElriMexObject
         End Function
 
         ''' <summary>
-        ''' Clears mTmpDir so the image comes back in memory, then restores it. If GetImage throws,
-        ''' mTmpDir stays "". Needs mQry set by an earlier Execute.
+        ''' Clears mTmpDir so the image comes back in memory, then restores it, also when GetImage
+        ''' throws. Needs mQry set by an earlier Execute.
         ''' </summary>
         Public Function GetDrawingImage(ByVal aInvID As String) As System.Drawing.Image
             Dim mDir As String = mTmpDir
             mTmpDir = ""
-            Dim mParams As String = CType(ComParamsBuild(), String)
-            GetDrawingImage = GetImage(aInvID, mParams)
-            mTmpDir = mDir
+            Try
+                Dim mParams As String = CType(ComParamsBuild(), String)
+                GetDrawingImage = GetImage(aInvID, mParams)
+            Finally
+                mTmpDir = mDir
+            End Try
         End Function
 
         Private Function GetHash() As String

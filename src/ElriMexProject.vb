@@ -181,9 +181,11 @@ Public Class ElriMexProject
     Public Sub update(ByRef updPrj As ElriMexProject)
         _ID = updPrj._ID
         _NAME = updPrj._NAME
+        _ALIAS = updPrj._ALIAS
         _USER = updPrj._USER
         _DATE = updPrj._DATE
         _PATH = updPrj._PATH
+        mDesc = updPrj.mDesc
 
         ' This keeps the project's own PrjOpen bit and takes only PrjUnknown from updPrj, so a
         ' refresh does not close an open project.

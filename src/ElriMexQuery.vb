@@ -269,7 +269,7 @@ Public Class ElriMexQuery
         ' Streams without ExtentType: queries whose feature class existed get FullExtent, all
         ' others ParentExtent.
         If Me._QryExtentType = oxModul.elrimexQueryExtentType.NotSpecified Then
-            If _State = EnumState.FClassExists Then
+            If (_State And EnumState.FClassExists) <> 0 Then
                 Me._QryExtentType = oxModul.elrimexQueryExtentType.FullExtent
             Else
                 Me._QryExtentType = oxModul.elrimexQueryExtentType.ParentExtent
@@ -1561,8 +1561,9 @@ Public Class ElriMexQuery
         Try
             lSql = String.Format("Select Count(*) As qCNT from ({0}) XQR", lSql)
 
-            Dim IQryCmd As IDbCommand = _Database.createDBCommand(lSql)
-            rowCount = CType(IQryCmd.ExecuteScalar(), Integer)
+            Using IQryCmd As IDbCommand = _Database.createDBCommand(lSql)
+                rowCount = CType(IQryCmd.ExecuteScalar(), Integer)
+            End Using
 
         Catch ex As Exception
             rowCount = -1
@@ -2155,8 +2156,8 @@ Public Class ElriMexQuery
                     aNewField = CType(aNewFieldEdit, IField)
 
                     ' Maps the result column name to the feature class field name for
-                    ' FClassUpdate. A column name repeated in the result makes Add throw
-                    ' ArgumentException.
+                    ' FClassUpdate; the name the field checker gives it replaces it below. A
+                    ' column name repeated in the result makes Add throw ArgumentException.
                     Me._ValidatedFldNames.Add(CStr(schemRow("ColumnName")), aNewField.Name)
                 Next
 
@@ -2176,6 +2177,7 @@ Public Class ElriMexQuery
         Try
             For aNewFieldIndex = 0 To aValidatedFields.FieldCount - 1
                 aFClass.AddField(aValidatedFields.Field(aNewFieldIndex))
+                Me._ValidatedFldNames(aNewFields.Field(aNewFieldIndex).Name) = aValidatedFields.Field(aNewFieldIndex).Name
             Next
         Catch ex As Exception
             ElriMexModule.gElriMex.Log.Critical(String.Format("Struktur der FeatureClass {0} (Query {1}) konnte nicht erstellt werden", Me.QryName, Me.Name), ex.Message, ex.StackTrace)
@@ -2189,7 +2191,8 @@ Public Class ElriMexQuery
     ''' </summary>
     Public Sub AlterFClass_FST()
         Me.FClassCreate()
-        Me.FClassCreate()
+        ' funcCreateGDBFeatureClass reopens a class that exists, so the one just made goes again.
+        Me.FClassDelete()
 
         Dim aNewField As IField
         Dim aNewFieldEdit As IFieldEdit
@@ -2501,6 +2504,7 @@ Public Class ElriMexQuery
                                     xFeature.Value(xFeature.Fields.FindField(fields.Value)) = rdr.Item(fields.Key)
                                 End If
                             Catch ex As Exception
+                                ElriMexModule.gElriMex.Log.Warning(String.Format("Feld {0} der Query {1} konnte nicht gesetzt werden", fields.Value, Me.Name), ex.Message)
                             End Try
                         Next
 

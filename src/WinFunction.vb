@@ -61,8 +61,8 @@ Public Class WinFunction
     Public Shared Function GetAbsolutePath(ByVal basePath As String, ByVal absoluteOrRelativePath As String) As String
         Dim newPath As New Uri(basePath)
         Dim convertedPath As Uri
-        Uri.TryCreate(newPath, absoluteOrRelativePath, convertedPath)
-        Return convertedPath.AbsolutePath
+        If Not Uri.TryCreate(newPath, absoluteOrRelativePath, convertedPath) Then Return Nothing
+        Return convertedPath.LocalPath
     End Function
 #End Region
 

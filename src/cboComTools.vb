@@ -40,9 +40,11 @@ Public NotInheritable Class cboComTools
     Public Sub New()
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension
         m_category = "ElriMex"
-        m_caption = xtn.GetResTerm("cboComTools_Caption")
-        m_message = xtn.GetResTerm("cboComTools_Message")
-        m_toolTip = xtn.GetResTerm("cboComTools_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cboComTools_Caption")
+            m_message = xtn.GetResTerm("cboComTools_Message")
+            m_toolTip = xtn.GetResTerm("cboComTools_ToolTip")
+        End If
         m_name = "ElriMex_cboComTools"
         mCbo.DropDownStyle = ComboBoxStyle.DropDownList
         mCbo.DisplayMember = "Text"

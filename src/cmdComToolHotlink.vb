@@ -38,9 +38,11 @@ Public NotInheritable Class cmdComToolHotlink
     Public Sub New()
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension
         m_category = "ElriMex"
-        m_caption = xtn.GetResTerm("cmdComToolHotlink_Caption")
-        m_message = xtn.GetResTerm("cmdComToolHotlink_Message")
-        m_toolTip = xtn.GetResTerm("cmdComToolHotlink_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cmdComToolHotlink_Caption")
+            m_message = xtn.GetResTerm("cmdComToolHotlink_Message")
+            m_toolTip = xtn.GetResTerm("cmdComToolHotlink_ToolTip")
+        End If
         m_name = "ElriMex_cmdComToolHotlink"
         Try
             m_bitmap = My.Resources.cmdComToolHotlink_16

@@ -35,9 +35,11 @@ Public NotInheritable Class cmdComToolLayout
     Public Sub New()
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension
         m_category = "ElriMex"
-        m_caption = xtn.GetResTerm("cmdComToolLayout_Caption")
-        m_message = xtn.GetResTerm("cmdComToolLayout_Message")
-        m_toolTip = xtn.GetResTerm("cmdComToolLayout_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cmdComToolLayout_Caption")
+            m_message = xtn.GetResTerm("cmdComToolLayout_Message")
+            m_toolTip = xtn.GetResTerm("cmdComToolLayout_ToolTip")
+        End If
         m_name = "ElriMex_cmdComToolLayout"
         Try
             m_bitmap = My.Resources.cmdComToolLayout_16

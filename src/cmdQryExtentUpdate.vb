@@ -54,9 +54,11 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
         ' Captions and both Enabled and OnClick read m_extension, so it must be assigned first.
         m_extension = ElriMexExtension.GetElriMexExtension
         MyBase.m_category = "ElriMex"
-        MyBase.m_caption = m_extension.GetResTerm("cmdQryExtentUpdate_Caption")
-        MyBase.m_message = m_extension.GetResTerm("cmdQryExtentUpdate_Message")
-        MyBase.m_toolTip = m_extension.GetResTerm("cmdQryExtentUpdate_ToolTip")
+        If m_extension IsNot Nothing Then
+            MyBase.m_caption = m_extension.GetResTerm("cmdQryExtentUpdate_Caption")
+            MyBase.m_message = m_extension.GetResTerm("cmdQryExtentUpdate_Message")
+            MyBase.m_toolTip = m_extension.GetResTerm("cmdQryExtentUpdate_ToolTip")
+        End If
         MyBase.m_name = "ElriMex_cmdQryExtentUpdate"
         Try
             MyBase.m_bitmap = My.Resources.QueryExtentCurrent_16
@@ -71,6 +73,8 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
     Public Overrides ReadOnly Property Enabled() As Boolean
         Get
             Try
+                ' The command may have been built before the extension was there.
+                If m_extension Is Nothing Then m_extension = ElriMexExtension.GetElriMexExtension
                 If ElriMexExtension.IsEnabled Then
                     ' Enabled only when a query-extent map is available and
                     ' ExistsQryWihtCurrentExtent is true; any failure disables the command.
@@ -100,8 +104,8 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
     ''' Operate on the command.
     ''' </summary>
     Public Overrides Sub OnClick()
-        ' Exceptions other than GoQueryUpdateException end the click silently, without a refresh
-        ' or message.
+        ' Exceptions other than GoQueryUpdateException end the click with a message, without a
+        ' refresh.
         Try
             ' Nothing means there is no map to update, and the click does nothing.
             Dim scn As IMap = m_extension.GetQueryExtentMap(True)
@@ -129,6 +133,7 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
                 End If
             End If
         Catch ex As Exception
+            MsgBox(ex.Message, MsgBoxStyle.Critical, gElriMex.GetResTitle("", Me.Caption))
         End Try
     End Sub
 End Class

@@ -58,9 +58,11 @@ Public NotInheritable Class cmdQryMinScale
         Dim xtn As ElriMexExtension = ElriMexExtension.GetElriMexExtension
 
         m_category = "ElriMex"
-        m_caption = xtn.GetResTerm("cmdQryMinScale_Caption")
-        m_message = xtn.GetResTerm("cmdQryMinScale_Message")
-        m_toolTip = xtn.GetResTerm("cmdQryMinScale_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cmdQryMinScale_Caption")
+            m_message = xtn.GetResTerm("cmdQryMinScale_Message")
+            m_toolTip = xtn.GetResTerm("cmdQryMinScale_ToolTip")
+        End If
         m_name = "ElriMex_cmdQryMinScale"
 
         ' A missing icon is only traced; the command still loads without a bitmap.

@@ -60,10 +60,12 @@ Public NotInheritable Class cmdQryMinScaleClear
         m_caption = "Clear Query MinScale"
         m_message = "Clear the MinScale for Querys with MapView-Extent."
         m_toolTip = "Clear Query MinScale"
-        ' Resource terms replace the literal texts set just above.
-        m_caption = xtn.GetResTerm("cmdQryMinScaleClear_Caption")
-        m_message = xtn.GetResTerm("cmdQryMinScaleClear_Message")
-        m_toolTip = xtn.GetResTerm("cmdQryMinScaleClear_ToolTip")
+        ' Resource terms replace the literal texts set just above, once the extension is there.
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cmdQryMinScaleClear_Caption")
+            m_message = xtn.GetResTerm("cmdQryMinScaleClear_Message")
+            m_toolTip = xtn.GetResTerm("cmdQryMinScaleClear_ToolTip")
+        End If
         m_name = "ElriMex_cmdQryMinScaleClear"
 
         Try

@@ -59,9 +59,11 @@ Public NotInheritable Class cmdQryMinScaleZoom
         m_caption = "Zoom To Query MinScale"
         m_message = "Zoom to the MinScale for Querys with MapView-Extent."
         m_toolTip = "Zoom To Query MinScale."
-        m_caption = xtn.GetResTerm("cmdQryMinScaleZoom_Caption")
-        m_message = xtn.GetResTerm("cmdQryMinScaleZoom_Message")
-        m_toolTip = xtn.GetResTerm("cmdQryMinScaleZoom_ToolTip")
+        If xtn IsNot Nothing Then
+            m_caption = xtn.GetResTerm("cmdQryMinScaleZoom_Caption")
+            m_message = xtn.GetResTerm("cmdQryMinScaleZoom_Message")
+            m_toolTip = xtn.GetResTerm("cmdQryMinScaleZoom_ToolTip")
+        End If
         m_name = "ElriMex_cmdQryMinScaleZoom"
 
         ' A missing icon is only traced; the command still loads.

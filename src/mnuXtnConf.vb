@@ -56,9 +56,10 @@ Public NotInheritable Class mnuXtnConf
 
     Public Overrides ReadOnly Property Caption() As String
         Get
-            ' The caption comes from the extension's resource terms, so the extension must be
-            ' loaded when the caption is read.
+            ' The caption comes from the extension's resource terms; without the extension the
+            ' fixed caption "Settings" is used.
             Dim lElriMexX As ElriMexExtension = ElriMexExtension.GetElriMexExtension
+            If lElriMexX Is Nothing Then Return "Settings"
             Return lElriMexX.GetResTerm("mnuXtnConf_Name")
         End Get
     End Property

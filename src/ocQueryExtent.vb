@@ -18,14 +18,15 @@ Public Class ocQueryExtent
 	Public Sub New(ByVal value As String)
 		Try
 			' Expects "(Xmin, Ymin),(Xmax, Ymax)". Parentheses are stripped and exactly four
-			' comma-separated numbers must remain, converted in the current culture.
+			' comma-separated numbers must remain, read with "." as the decimal point as
+			' ToString writes them.
 			Dim coords() As String = value.Replace("(", "").Replace(")", "").Split(New Char() {","c})
 			If coords.Length <> 4 Then Throw New ApplicationException("Exception Occured")
 
-			_Xmin = coords(0)
-			_Ymin = coords(1)
-			_Xmax = coords(2)
-			_Ymax = coords(3)
+			_Xmin = Double.Parse(coords(0), Globalization.CultureInfo.InvariantCulture)
+			_Ymin = Double.Parse(coords(1), Globalization.CultureInfo.InvariantCulture)
+			_Xmax = Double.Parse(coords(2), Globalization.CultureInfo.InvariantCulture)
+			_Ymax = Double.Parse(coords(3), Globalization.CultureInfo.InvariantCulture)
 
 		Catch ex As Exception
 			' Any failure, including a number that does not convert, ends up as this
@@ -60,8 +61,7 @@ Public Class ocQueryExtent
 	End Property
 
 	Public Overrides Function ToString() As String
-		' Three decimals with "." as the separator, so the text parses back only where the
-		' current culture also reads "." as the decimal point.
+		' Three decimals with "." as the separator, as New(String) reads them.
 		Const anyFormatString As String = "F3"
 		Dim anyCulture As New System.Globalization.CultureInfo("en-GB")
 

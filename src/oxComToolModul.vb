@@ -63,6 +63,7 @@ Module OxComToolModul
             aRet.Add(New ObjRecord(aFeature.Value(aOIDIdx), aKey, aDisplayLabel))
             aFeature = aFCursor.NextFeature
         End While
+        AGS.agsCommon.Release(aFCursor)
 
         Return aRet
 

@@ -51,6 +51,12 @@ Public Class ConfigurationTests
 
         Dim aConf As New ElriMexConfiguration(aDir)
         Assert.False(aConf.UserDataBasesEnabled)
+        ' The same folder again with the same elrimex.ini is no change; a changed elrimex.ini is one.
+        aConf.ElriMexAFolder = aDir
+        Assert.False(aConf.ElriMexIniAltered)
+        File.AppendAllText(Path.Combine(aDir, "elrimex.ini"), vbCrLf & "[Other]")
+        aConf.ElriMexAFolder = aDir
+        Assert.True(aConf.ElriMexIniAltered)
         Assert.Equal(aDir & Path.DirectorySeparatorChar, aConf.ProgramData)
         Dim aDbs As List(Of elrimexDBShortDef) = aConf.Databases()
         Assert.Equal(1, aDbs.Count)
@@ -70,6 +76,14 @@ Public Class ConfigurationTests
         Assert.Equal(1.5, aExt.Xmin)
         Assert.Equal(4.0, aExt.Ymax)
         Assert.Equal("(1.500, 2.000), (3.000, 4.000)", aExt.ToString())
+        ' The text is read back alike where the culture writes a decimal comma.
+        Dim aCulture As Globalization.CultureInfo = Threading.Thread.CurrentThread.CurrentCulture
+        Threading.Thread.CurrentThread.CurrentCulture = New Globalization.CultureInfo("de-DE")
+        Try
+            Assert.Equal(1.5, New ocQueryExtent(aExt.ToString()).Xmin)
+        Finally
+            Threading.Thread.CurrentThread.CurrentCulture = aCulture
+        End Try
         Assert.Throws(Of ArgumentException)(Function() New ocQueryExtent("(1, 2)"))
         Assert.Throws(Of ArgumentException)(Function() New ocQueryExtent("(a, 2),(3, 4)"))
     End Sub

@@ -82,10 +82,12 @@ Public Class DatabaseTests
         Assert.Equal("Located (Project One)", aLyr.Name)
         Assert.Equal(3, aLyr.FeatureClass.FeatureCount(Nothing))
         ' A new SQL and a new spatial reference rebuild the layer's feature class.
-        aSet.SQL = aQry.SQL.Replace("IS NOT NULL", "> 3500300")
+        aSet.SQL = aQry.SQL.Replace("IS NOT NULL", "> 3500300").Replace("LONGNAME,", "LONGNAME AS `ORDER`,")
         aSet.SpatialReference = New SpatialReferenceEnvironmentClass().CreateSpatialReference(31468)
         aSet.Apply()
         Assert.Equal({"3500400 5500400 120"}, Points(aLyr))
+        ' A column the field checker renames (a reserved word) is filled under its new name.
+        Assert.Equal("Location 4", aLyr.FeatureClass.Search(Nothing, False).NextFeature.Value(aLyr.FeatureClass.FindField("ORDER_")))
         Assert.Equal(31468, CType(aLyr.FeatureClass, IGeoDataset).SpatialReference.FactoryCode)
         ' Copy, then remove the original: its layer and feature class go, the copy stays.
         aWin.MnuQryCopy.PerformClick()
@@ -231,12 +233,20 @@ Public Class DatabaseTests
         Assert.Equal("(elrimex_test.ELRIMEX_LOC_LOCREG.PRJ_ID = 'P1') AND ", aDb.getSqlClause(False, ElriMexDatabase.EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND, "P1"))
         Assert.Equal(EnumState.DbsUsed Or EnumState.DbsOpen, aDb.State)
         Assert.Equal({"P1"}, aDb.Projects.Select(Function(p) p.ID))
+        ' The owner comes back alike from the document.
+        Dim aStrm As New MemoryBlobStreamClass
+        aDb.Save(aStrm, 1)
+        aStrm.RemoteSeek(0, 0, 0)
+        Assert.Equal("SELECT * FROM elrimex_test.LOCPRMGR WHERE PRJ_ID LIKE '%'", ElriMexDatabase.Load(aStrm).getDbSql(ElriMexDatabase.EnumDbSql.SYS_PROJECTS, "LOCPRMGR", "%"))
         ' Another table set: its system tables are missing, so it is no ElriMex database.
         NewDocument()
         Dim bDb As ElriMexDatabase = OpenDb("OneTableSetPrefix=NOPE")
         Assert.Equal("SELECT * FROM NOPE_SYS_LOCTYPES WHERE 0=9", bDb.getDbSql(ElriMexDatabase.EnumDbSql.APP_TableExists, "SYS_LOCTYPES"))
         Assert.Equal(EnumState.DbsUsed Or EnumState.DbsFailure, bDb.State)
         Assert.Equal(CInt(ImgElriMex_16.DatabaseExclamation), Node(bDb.GUID).ImageIndex)
+        ' Keys read from a database that fails: none.
+        Assert.Empty(bDb.ReadDbLocINVID("P1-0000001AB001"))
+        Assert.Empty(bDb.ReadDbLocLOCID("P1-0000001AB001"))
     End Sub
 
     <Fact>
@@ -252,6 +262,8 @@ Public Class DatabaseTests
         Assert.Equal({aDb.XtnID + 1, aDb.XtnID + 2}, aSites.Select(Function(db) db.XtnID))
         aSites(0).resetState(EnumState.DbsUsed)
         Assert.Equal(-1, aSites(0).XtnID)
+        ' Of two entries with the same connection the one not used is the duplicate to drop.
+        Assert.Equal(ElriMexDatabaseComparison.ObjB_DuplicateFavorit, ElriMexDatabase.Compare(aSites(1), aSites(0)))
         ' Queries of the document: the highest QryID + 1; the feature class is named by XtnID and GUID.
         Dim aQrys As List(Of ElriMexQuery) = Enumerable.Range(1, 3).Select(Function(i) New ElriMexQuery(aDb, aDb.PrjID, aDb.Name, EnumDesc.XtnQuery)).ToList
         Assert.Equal({0, 1, 2}, aQrys.Select(Function(q) q.QryID))

@@ -159,6 +159,15 @@ Public Class ElriMexLinkTests
         Assert.Equal({aNotConnected}, Answering(System.Windows.Forms.DialogResult.OK,
             Sub() Assert.Throws(Of ApplicationException)(Function() gElriMex.App.SelectObject(Nothing, "P1", 7, ""))))
         Assert.Empty(Answering(System.Windows.Forms.DialogResult.OK, Sub() Assert.Equal(0, gElriMex.App.SelectLocation(CType(Nothing, ElriMexDatabase), "P1", 7))))
+        ' A map without ElriMex layers has no layer for the selection tool.
+        Dim aMap As ESRI.ArcGIS.Carto.IMap = CType(CType(Host.App, IApplication).Document, ESRI.ArcGIS.ArcMapUI.IMxDocument).FocusMap
+        Dim aPlain As New ESRI.ArcGIS.Carto.FeatureLayerClass With {.Name = "Plain"}
+        aMap.AddLayer(aPlain)
+        Try
+            Assert.Null(gElriMex.App.GetTopMostElriMexLayerWithSelection(aMap))
+        Finally
+            aMap.DeleteLayer(aPlain)
+        End Try
 
         ' The show-image window: its command shows and hides it.
         Dim aPic As New OxFrmComToolPictureCommand

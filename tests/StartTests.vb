@@ -42,4 +42,18 @@ Public Class StartTests
         Assert.False(aCmd.Checked)
     End Sub
 
+    <Fact>
+    Public Sub Commands_AreCreatedWhileTheExtensionIsNotThere()
+        Dim aApp As ArcMap.MxApplication = Host.App
+        Dim aXtn As ElriMexExtension = gElriMex
+        ElriMexModule.gElriMex = Nothing
+        Try
+            For Each aType As Type In GetType(ElriMexExtension).Assembly.GetTypes().Where(Function(t) t.IsPublic AndAlso GetType(ICommand).IsAssignableFrom(t))
+                Assert.NotNull(Activator.CreateInstance(aType))
+            Next
+        Finally
+            ElriMexModule.gElriMex = aXtn
+        End Try
+    End Sub
+
 End Class

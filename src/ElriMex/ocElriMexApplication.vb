@@ -649,6 +649,7 @@ Namespace ElriMex
                 ' The password is masked in the log only.
                 logCOM(ProgID & ".GetImage", Join(New Object() {Database, UserName, "***", ProjectID, LocationID, VersionName, LayoutFileName, OutFileName, ImageType, MaxResolution, Scale, Compression, PageNumber, PageCount}, ", "))
                 Me.ReturnValue = Int(ProgType.InvokeMember("GetImage", BindingFlags.InvokeMethod, Nothing, Prog, aIn))
+                PageCount = CInt(aIn(13))
             End If
             ' The result is the status code held in ReturnValue.
             Return Me.ReturnValue

@@ -494,10 +494,11 @@ Public Class ocSettings
         '   Get Source Lyr-Dir
         Dim sCurrentTargetDirectory As String = UserLyrDir
         ' The source is the "lyr" folder next to the nearest ancestor named "bin", e.g.
-        ' ...\App\bin\x86\lib.dll gives ...\App\lyr.
-        While Not Path.GetFileName(sCurrentDirectory).ToLower = "bin".ToLower
+        ' ...\App\bin\x86\lib.dll gives ...\App\lyr. Without such an ancestor there is none.
+        While sCurrentDirectory IsNot Nothing AndAlso Not Path.GetFileName(sCurrentDirectory).ToLower = "bin".ToLower
             sCurrentDirectory = Path.GetDirectoryName(sCurrentDirectory)
         End While
+        If sCurrentDirectory Is Nothing Then Return
 
         Dim sLyrDirSource As String = Path.GetFullPath(Path.Combine(Path.GetDirectoryName(sCurrentDirectory), "lyr"))
         'Copy all Layer-Files to target dir 
@@ -600,7 +601,10 @@ Public Class ocSettings
         Dim sConfFile As String = Self.ConfFile
         Try
             Self.Save(sTmpFile)
+            ' Save shows a failed write and leaves ConfFile as it was; the user file is then kept.
+            Dim bWritten As Boolean = (Self.ConfFile = sTmpFile)
             Self.ConfFile = sConfFile
+            If Not bWritten Then Throw New IOException(sTmpFile)
             ' The old user file is deleted only after the temporary file has been written. The
             ' delete comes first because File.Move fails when the target exists.
             File.Delete(Self.UserFile)
