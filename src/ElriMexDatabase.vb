@@ -350,15 +350,9 @@ Partial Public Class ElriMexDatabase
             SaveDBConfig = String.Format("{1}{0}OneTableSetPrefix={2}", _
                                          vbCrLf, SaveDBConfig, Me.mSqlSettings(1))
         End If
-        Dim idx As Integer
         ' Every owner slot ends in the "." that InitializeSqlSettings adds, whatever the database
         ' type, so one character is cut off for each.
-        Select Case Me.DbTyp
-            Case EnumDbTyp.MSDAORA, EnumDbTyp.OraOLEDB, EnumDbTyp.Oracle
-                idx = 1
-            Case Else
-                idx = 1
-        End Select
+        Dim idx As Integer = 1
         If mSqlSettings(2) = mSqlSettings(3) Then
             If mSqlSettings(2) <> "" Then
                 SaveDBConfig = String.Format("{1}{0}OWNER={2}", vbCrLf, SaveDBConfig, mSqlSettings(2).Substring(0, mSqlSettings(2).Length - idx))
@@ -1849,12 +1843,12 @@ Partial Public Class ElriMexDatabase
                 strRslts = Nothing
             Finally
                 dbRead.Dispose()
-                dbCmd.Dispose()
             End Try
         Catch ex As Exception
             gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", "xxxx"), ex.Message, ex.StackTrace)
-            If dbCmd IsNot Nothing Then dbCmd.Dispose()
             strRslts = Nothing
+        Finally
+            If dbCmd IsNot Nothing Then dbCmd.Dispose()
         End Try
         ' A failed read gives no keys.
         strKeys = If(strRslts Is Nothing, New String() {}, strRslts.Split(","))
@@ -1898,12 +1892,12 @@ Partial Public Class ElriMexDatabase
                 strRslts = Nothing
             Finally
                 dbRead.Dispose()
-                dbCmd.Dispose()
             End Try
         Catch ex As Exception
             gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", "xxxx"), ex.Message, ex.StackTrace)
-            If dbCmd IsNot Nothing Then dbCmd.Dispose()
             strRslts = Nothing
+        Finally
+            If dbCmd IsNot Nothing Then dbCmd.Dispose()
         End Try
         ' A failed read gives no keys.
         strKeys = If(strRslts Is Nothing, New String() {}, strRslts.Split(","))
