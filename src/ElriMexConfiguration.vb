@@ -128,8 +128,8 @@ Public Class ElriMexConfiguration
     End Property
 
     ''' <summary>
-    ''' Lists the [Systemdatabases] entries of elrimex.ini first, with source 8, and then the
-    ''' registry user databases, with source 4.
+    ''' Lists the [Systemdatabases] entries of elrimex.ini first, with source SYS, and then the
+    ''' registry user databases, with source REG.
     ''' </summary>
     Public Function Databases() As List(Of elrimexDBShortDef)
         Dim lstRes As New List(Of elrimexDBShortDef)
@@ -153,7 +153,7 @@ Public Class ElriMexConfiguration
                 strSecData = match.Groups("val").Value
                 strADOConnection = GetDbADOConnection(strSecData)
                 ' Entries that resolve to no ADO connection are dropped.
-                If strADOConnection IsNot Nothing Then lstRes.Add(New elrimexDBShortDef(strSecData, strADOConnection, 8, strDbName))
+                If strADOConnection IsNot Nothing Then lstRes.Add(New elrimexDBShortDef(strSecData, strADOConnection, elrimexDBSource.SYS, strDbName))
                 match = match.NextMatch
             Loop
         End If
@@ -174,7 +174,7 @@ Public Class ElriMexConfiguration
                     ' A registry database is skipped when its connection is empty or an entry with
                     ' the same name, ignoring case, is already listed.
                     If Not String.IsNullOrEmpty(strADOConnection) AndAlso lstRes.FindIndex(Function(db) db.Name.ToUpper = strSecData.ToUpper) = -1 Then
-                        lstRes.Add(New elrimexDBShortDef(strSecData, strADOConnection, 4, ""))
+                        lstRes.Add(New elrimexDBShortDef(strSecData, strADOConnection, elrimexDBSource.REG, ""))
                     End If
                 Next
                 regKey.Close()
@@ -208,18 +208,18 @@ Public Class ElriMexConfiguration
 
     Private Sub UpdateConfig()
         ' When the ini file has no ProgramData value, the ElriMex folder itself is used.
-        Me._ProgramData = UpdateConfigParamater("System", "ProgramData", ElriMexAFolder)
+        Me._ProgramData = UpdateConfigParameter("System", "ProgramData", ElriMexAFolder)
         If Not String.IsNullOrEmpty(_ProgramData) Then Me._ProgramData = _ProgramData.TrimEnd(Path.DirectorySeparatorChar, Path.AltDirectorySeparatorChar) & Path.DirectorySeparatorChar
         Try
             ' "true" and "false" convert to Boolean; any other value throws and is treated as
             ' enabled.
-            Me._UserADODataBases = UpdateConfigParamater("Database", "UserADODataBases", "true")
+            Me._UserADODataBases = UpdateConfigParameter("Database", "UserADODataBases", "true")
         Catch ex As Exception
             Me._UserADODataBases = True
         End Try
     End Sub
 
-    Private Function UpdateConfigParamater(ByVal aSecName As String, ByRef aParamName As String, Optional ByVal aDefaultValue As String = Nothing) As String
+    Private Function UpdateConfigParameter(ByVal aSecName As String, ByRef aParamName As String, Optional ByVal aDefaultValue As String = Nothing) As String
         Dim strRes As String
         Dim intSecError As Integer
         Dim strSecData As String
@@ -232,7 +232,7 @@ Public Class ElriMexConfiguration
             strSecData = GetConfigSection(Me._ElriMexIniText, aSecName, intSecError)
             strRes = GetConfigParameter(strSecData, aParamName, aDefaultValue)
         End If
-        UpdateConfigParamater = strRes
+        UpdateConfigParameter = strRes
     End Function
 
 
@@ -411,7 +411,7 @@ Public Class ElriMexConfiguration
     ''' message is shown, False is returned and aFile is left unchanged.
     ''' </summary>
     Friend Shared Function IsElriMexRoot(ByRef aFile As String) As Boolean
-        Dim bytRes As Boolean = False
+        Dim blnRes As Boolean = False
         Dim strMessage As String
         Dim strFileName As String = "elrimex.ini"
         Dim strAFolder As String
@@ -437,7 +437,7 @@ Public Class ElriMexConfiguration
             Else
                 Throw New FileNotFoundException("File or Directory not found", strFile)
             End If
-            bytRes = True
+            blnRes = True
             aFile = strAFolder
         Catch ex As System.IO.FileNotFoundException
             With ElriMexExtension.GetElriMexExtension
@@ -445,16 +445,15 @@ Public Class ElriMexConfiguration
                 ' line break.
                 strMessage = String.Format(.GetResTerm("xtnProp_ElriMexRoot_Err012"), vbCrLf, strFile)
                 strMessage = String.Format(.GetResTerm("xtnProp_ElriMexRoot_Err010"), vbCrLf, strMessage)
-                ' 48 is MsgBoxStyle.Exclamation.
-                MsgBox(strMessage, 48, .GetResTitle("xtnPropTitle", ""))
+                MsgBox(strMessage, MsgBoxStyle.Exclamation, .GetResTitle("xtnPropTitle", ""))
             End With
         Catch ex As Exception
             With ElriMexExtension.GetElriMexExtension
                 strMessage = String.Format(.GetResTerm("xtnProp_ElriMexRoot_Err013"), vbCrLf, ex.Message)
                 strMessage = String.Format(.GetResTerm("xtnProp_ElriMexRoot_Err010"), vbCrLf, strMessage)
-                MsgBox(strMessage, 48, .GetResTitle("xtnPropTitle", ""))
+                MsgBox(strMessage, MsgBoxStyle.Exclamation, .GetResTitle("xtnPropTitle", ""))
             End With
         End Try
-        Return bytRes
+        Return blnRes
     End Function
 End Class

@@ -4,9 +4,9 @@ Namespace ElriMex
 
     Public Enum enumProgState
         ''' <summary>
-        ''' UShort.MinValue is 0, and the other members are single bit flags.
+        ''' The other members are single bit flags.
         ''' </summary>
-        NotAvailable = UShort.MinValue
+        NotAvailable = 0
         Available = 1
         Running = 2
         Connected = 4

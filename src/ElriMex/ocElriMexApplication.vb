@@ -213,7 +213,6 @@ Namespace ElriMex
         Private Function LogFileEvaluator(aMatch As Text.RegularExpressions.Match) As String
             Dim aStr As String = aMatch.ToString
             Dim aValue As String
-            Dim aResult As String
             ' This strips the leading "*%" and the trailing "%". For example, "*%TEMP%" has 7
             ' characters, so Mid from 3 for 4 characters gives "TEMP".
             aValue = Mid(aStr, 3, Len(aStr) - 3)
@@ -233,8 +232,7 @@ Namespace ElriMex
                 End If
                 aStr = Date.Now.ToString(aFormat)
             End If
-            aResult = aStr
-            Return aResult
+            Return aStr
         End Function
         ''' <summary>Entscheidet, welche Datei geloggt wird und evtl. die Variablen aufloesen. Die folgenden Angaben sind erlaubt:
         ''' <list type="bullet">
@@ -403,7 +401,6 @@ Namespace ElriMex
         ''' </summary>
         ''' <remarks>leer</remarks>
         Friend Function closeProg() As Integer
-            Dim aResult As Integer
             Dim aCount As Integer = 0
             If Prog IsNot Nothing AndAlso System.Runtime.InteropServices.Marshal.IsComObject(Prog) Then
                 ' ReleaseComObject returns the remaining reference count. Looping to zero drops
@@ -417,7 +414,7 @@ Namespace ElriMex
             ProgType = Nothing
             _LicenceInfo = ""
             logCOM(System.Reflection.MethodBase.GetCurrentMethod.Name)
-            Return aResult
+            Return 0
         End Function
 
         Friend Function renewLicence() As Integer
@@ -478,9 +475,7 @@ Namespace ElriMex
         ''' <returns></returns>
         ''' <remarks>leer</remarks>
         Friend Shared Function getProgID() As String
-            Dim aProgID As String = String.Empty
-            aProgID = "elrimex.ElriMexApplication"
-            Return aProgID
+            Return "elrimex.ElriMexApplication"
         End Function
         ''' <summary>
         ''' Bestimmt den Datentyp der Anwendung "elrimex.ElriMexApplication".
@@ -636,8 +631,7 @@ Namespace ElriMex
             Else
                 Dim aIn As Object() = {MethodID, MethodParams}
                 logCOM(ProgID & ".ExecuteMethodParams", Join(aIn, ", "))
-                Dim aResult = Int(ProgType.InvokeMember("ExecuteMethodParams", BindingFlags.InvokeMethod, Nothing, Prog, aIn))
-                Me.ReturnValue = Convert.ToInt32(aResult)
+                Me.ReturnValue = Int(ProgType.InvokeMember("ExecuteMethodParams", BindingFlags.InvokeMethod, Nothing, Prog, aIn))
             End If
             Return Me.ReturnValue
         End Function

@@ -6,7 +6,6 @@ Imports ESRI.ArcGIS.Framework
 Imports Microsoft.Win32
 Imports stdole
 Imports oxModul = ArcMapClassElriMex.oxModul
-Imports oxStd = ArcMapClassElriMex.oxModul
 Imports ArcMapClassElriMex.AGS
 
 Namespace ElriMexXtn
@@ -73,7 +72,7 @@ Public Class ocSettings
 
     ''' <summary>
     ''' The extension's own assembly: My.Application.Info describes the host's program wherever the host
-    ''' is a managed program (the host stand-in), and the extension only where it is not.
+    ''' is a managed program, and the extension only where it is not.
     ''' </summary>
     Friend Shared ReadOnly Info As New Microsoft.VisualBasic.ApplicationServices.AssemblyInfo(GetType(ocSettings).Assembly)
 
@@ -429,15 +428,15 @@ Public Class ocSettings
         '   Set default values with those in App.config
         '------------------------------------------------------------    
         Dim sLanguage As String
-        Dim aArray As Object = Nothing
-        Dim bArray As Object = Nothing
+        Dim aNames As Object = Nothing
+        Dim aValues As Object = Nothing
 
         'Set default user strings
-        mAppPropSet.GetAllProperties(aArray, bArray)
+        mAppPropSet.GetAllProperties(aNames, aValues)
         mUsrPropSet = New PropertySetClass
         ' The first user.config starts as a full copy of the defaults, so every key exists in the
         ' user set.
-        mUsrPropSet.SetProperties(aArray, bArray)
+        mUsrPropSet.SetProperties(aNames, aValues)
 
         'Get Values From App.config and write to user.config 
         Dim sRegSubPath As String = "Software\ElriMex-System\Extension\ArcElriMex"
@@ -488,14 +487,14 @@ Public Class ocSettings
         '------------------------------------------------------------    
         '   Copy Layer-File to Install dir
         '------------------------------------------------------------    
-        Dim sLibX As New FileInfo(System.Reflection.Assembly.GetExecutingAssembly().Location)
-        Dim sCurrentDirectory As String = sLibX.DirectoryName
+        Dim aFileInfo As New FileInfo(System.Reflection.Assembly.GetExecutingAssembly().Location)
+        Dim sCurrentDirectory As String = aFileInfo.DirectoryName
 
         '   Get Source Lyr-Dir
         Dim sCurrentTargetDirectory As String = UserLyrDir
         ' The source is the "lyr" folder next to the nearest ancestor named "bin", e.g.
         ' ...\App\bin\x86\lib.dll gives ...\App\lyr. Without such an ancestor there is none.
-        While sCurrentDirectory IsNot Nothing AndAlso Not Path.GetFileName(sCurrentDirectory).ToLower = "bin".ToLower
+        While sCurrentDirectory IsNot Nothing AndAlso Not Path.GetFileName(sCurrentDirectory).ToLower = "bin"
             sCurrentDirectory = Path.GetDirectoryName(sCurrentDirectory)
         End While
         If sCurrentDirectory Is Nothing Then Return
@@ -504,18 +503,18 @@ Public Class ocSettings
         'Copy all Layer-Files to target dir 
         If Directory.Exists(sLyrDirSource) Then
             Dim aInfos() As FileInfo = Me.GetLyrFiles(sLyrDirSource)
-            For Each sLibX In aInfos
+            For Each aFileInfo In aInfos
                 Try
                     ' CopyTo does not overwrite, so layer files already present are kept. A failed
                     ' copy skips only that file.
-                    sLibX.CopyTo(Path.Combine(sCurrentTargetDirectory, sLibX.Name))
+                    aFileInfo.CopyTo(Path.Combine(sCurrentTargetDirectory, aFileInfo.Name))
                 Catch ex As Exception
                 End Try
             Next
         End If
     End Sub
 
-    Private Sub OnBeforSave(ByRef aPropSet As IPropertySet2, ByVal ParamArray aWithoutProperties As String())
+    Private Sub OnBeforeSave(ByRef aPropSet As IPropertySet2, ByVal ParamArray aWithoutProperties As String())
         '------------------------------------------------------------    
         '    Change Value of usrConfFile before save if equal UserFile 
         '------------------------------------------------------------    
@@ -681,10 +680,10 @@ Public Class ocSettings
             ' Validation runs before the merge, so a rejected file leaves mUsrPropSet unchanged.
             OnAfterLoad(aPropSet, aWithoutProperties)
 
-            Dim aArray As Object = Nothing
-            Dim bArray As Object = Nothing
-            aPropSet.GetAllProperties(aArray, bArray)
-            mUsrPropSet.SetProperties(aArray, bArray)
+            Dim aNames As Object = Nothing
+            Dim aValues As Object = Nothing
+            aPropSet.GetAllProperties(aNames, aValues)
+            mUsrPropSet.SetProperties(aNames, aValues)
 
             'Set ConfigFile
             If aFileName = UserFile Then
@@ -693,14 +692,14 @@ Public Class ocSettings
                     'For SettingsVerwalten.ocSavePanel.MyLoadValues because @conf here is used for the default conf value
                     mUsrPropSet.SetProperty("usrConfFile", "")
                     _ConfFile = ""
-                    RaiseEvent SettingsLoaded(Me, aArray)
+                    RaiseEvent SettingsLoaded(Me, aNames)
                 Else
                     'Try to set  Config from user.config 
                     Try
                         _ConfFile = CStr(mUsrPropSet.GetProperty("usrConfFile"))
                         If _ConfFile = UserFile Then
                             _ConfFile = ""
-                            RaiseEvent SettingsLoaded(Me, aArray)
+                            RaiseEvent SettingsLoaded(Me, aNames)
                             Exit Try
                         End If
                         ' The referenced config file is loaded with the UserProperties keys
@@ -710,13 +709,13 @@ Public Class ocSettings
                         If Not String.IsNullOrEmpty(_ConfFile) Then Load(_ConfFile, UserProperties)
                     Catch ex As Exception
                         _ConfFile = ""
-                        RaiseEvent SettingsLoaded(Me, aArray)
+                        RaiseEvent SettingsLoaded(Me, aNames)
                     End Try
                 End If
             Else
                 ' Loading any file other than user.config makes it the current config file.
                 _ConfFile = aFileName
-                RaiseEvent SettingsLoaded(Me, aArray)
+                RaiseEvent SettingsLoaded(Me, aNames)
             End If
 
         Catch ex As Exception
@@ -732,17 +731,17 @@ Public Class ocSettings
         Dim aPropStream As IBlobStream
         Dim aPropSet As PropertySetClass
         Dim aStream As IStream
-        Dim aArray As Object
-        Dim bArray As Object
-        aArray = Nothing
-        bArray = Nothing
-        ' Save works on a copy of the user set, so the removals and save stamps from OnBeforSave
+        Dim aNames As Object
+        Dim aValues As Object
+        aNames = Nothing
+        aValues = Nothing
+        ' Save works on a copy of the user set, so the removals and save stamps from OnBeforeSave
         ' never reach mUsrPropSet.
-        mUsrPropSet.GetAllProperties(aArray, bArray)
+        mUsrPropSet.GetAllProperties(aNames, aValues)
         aPropSet = New PropertySetClass
-        aPropSet.SetProperties(aArray, bArray)
+        aPropSet.SetProperties(aNames, aValues)
 
-        OnBeforSave(aPropSet, aWithoutProperties)
+        OnBeforeSave(aPropSet, aWithoutProperties)
         aPropStream = New MemoryBlobStreamClass
         aStream = aPropStream
         aPropSet.Save(aStream, 0)
