@@ -254,8 +254,8 @@ Partial Public Class ElriMexDatabase
         End Property
 
 
-        Public Sub New(ByRef aFromObjcet As ElriMexDatabase)
-            Me._ObjTag = aFromObjcet
+        Public Sub New(ByRef aFromObject As ElriMexDatabase)
+            Me._ObjTag = aFromObject
             Me.Refresh()
         End Sub
 
@@ -356,17 +356,17 @@ Partial Public Class ElriMexDatabase
             Get
                 Dim cnt As Integer = 0
                 For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)
-                    cnt += db.Queries.findQryWihtFClasses().Count
+                    cnt += db.Queries.findQryWithFClasses().Count
                 Next db
                 Return cnt
             End Get
         End Property
 
-        Public ReadOnly Property ExistsQryWihtCurrentExtent() As Boolean
+        Public ReadOnly Property ExistsQryWithCurrentExtent() As Boolean
             Get
                 Dim result As Boolean = False
                 For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)
-                    result = db.Queries.findQryWihtCurrentExtent.Count > 0
+                    result = db.Queries.findQryWithCurrentExtent.Count > 0
                     If result Then Exit For
                 Next db
                 Return result
@@ -569,7 +569,7 @@ Partial Public Class ElriMexDatabase
             Dim qErrs As String
             For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)
                 qErrs = ""
-                For Each qry As ElriMexQuery In db.Queries.findQryWihtFClasses
+                For Each qry As ElriMexQuery In db.Queries.findQryWithFClasses
                     Try
                         qry.FClassUpdate(False)
                     Catch updErr As GoQueryUpdateException
@@ -588,7 +588,7 @@ Partial Public Class ElriMexDatabase
             Dim qErrs As String
             For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)
                 qErrs = ""
-                For Each qry As ElriMexQuery In db.Queries.findQryWihtCurrentExtent
+                For Each qry As ElriMexQuery In db.Queries.findQryWithCurrentExtent
                     Try
                         qry.SetQueryExtent(aMap, oxModul.elrimexQueryExtentType.NotSpecified)
                     Catch updErr As GoQueryUpdateException

@@ -669,7 +669,7 @@ Partial Public Class ElriMexDatabase
                 ' Only queries that have a feature class and no reference of their own follow the
                 ' database default. All of them are checked before any is changed, so a refusal
                 ' leaves every query as it was.
-                MyQueryList = Me.Queries.findQryWihtFClasses.FindAll(Function(qry As ElriMexQuery) Not qry.HasSpatialReference)
+                MyQueryList = Me.Queries.findQryWithFClasses.FindAll(Function(qry As ElriMexQuery) Not qry.HasSpatialReference)
 
                 For Each MyQry In MyQueryList
                     If Not MyQry.SpatialReferenceCanUpdate() Then

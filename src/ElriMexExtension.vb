@@ -392,8 +392,8 @@ Public NotInheritable Class ElriMexExtension
         Private _SpatialReference As ISpatialReference
         Private _HasSpatialReference As Boolean
 
-        Public Sub New(ByRef aFromObjcet As ElriMexExtension)
-            Me._ObjTag = aFromObjcet
+        Public Sub New(ByRef aFromObject As ElriMexExtension)
+            Me._ObjTag = aFromObject
             Me.Refresh()
         End Sub
 

@@ -334,8 +334,8 @@ Public Class ElriMexProject
         Implements AGS.CPropertyUI.ICPropertySet
         Private _ObjTag As ElriMexProject
 
-        Public Sub New(ByRef aFromObjcet As ElriMexProject)
-            _ObjTag = aFromObjcet
+        Public Sub New(ByRef aFromObject As ElriMexProject)
+            _ObjTag = aFromObject
             Call Refresh()
         End Sub
 

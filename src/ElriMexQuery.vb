@@ -41,20 +41,20 @@ Public Class ElriMexQuery
 
     Public Overrides Function GetHashCode() As Integer
         ' Built from the same three values as Equals, so equal queries always hash equal.
-        Dim GenMemKey As String = Me._PrjID & "::" & Me._QryDesc & "::" & Me._ID.ToString
+        Dim hashKey As String = Me._PrjID & "::" & Me._QryDesc & "::" & Me._ID.ToString
 
-        Return GenMemKey.GetHashCode()
+        Return hashKey.GetHashCode()
     End Function
 
     ''' <summary>
     ''' Both operators call Equals on the left operand, so a Nothing on the left throws.
     ''' </summary>
-    Public Shared Operator =(ByVal GenType1 As ElriMexQuery, ByVal GenType2 As ElriMexQuery) As Boolean
-        Return GenType1.Equals(GenType2)
+    Public Shared Operator =(ByVal aQry1 As ElriMexQuery, ByVal aQry2 As ElriMexQuery) As Boolean
+        Return aQry1.Equals(aQry2)
     End Operator
 
-    Public Shared Operator <>(ByVal GenType1 As ElriMexQuery, ByVal GenType2 As ElriMexQuery) As Boolean
-        Return (Not (GenType1.Equals(GenType2)))
+    Public Shared Operator <>(ByVal aQry1 As ElriMexQuery, ByVal aQry2 As ElriMexQuery) As Boolean
+        Return (Not (aQry1.Equals(aQry2)))
     End Operator
 #End Region
 
@@ -85,7 +85,7 @@ Public Class ElriMexQuery
 
     ''' <summary>
     ''' Creates a new extension query and registers it. The ID is taken before Add, so
-    ''' newXtnQeryID does not see this instance.
+    ''' newXtnQueryID does not see this instance.
     ''' </summary>
     Public Sub New(ByRef aDatabase As ElriMexDatabase, ByVal aPrjID As String, ByVal aPrjName As String, ByVal aQryDesc As EnumDesc)
         _GUID = System.Guid.NewGuid.ToString
@@ -93,7 +93,7 @@ Public Class ElriMexQuery
         _PrjID = aPrjID
         _PrjName = aPrjName
         _QryDesc = aQryDesc
-        _ID = aDatabase.Queries.newXtnQeryID()
+        _ID = aDatabase.Queries.newXtnQueryID()
         _Name = ElriMexModule.gElriMex.GetResTerm("qryPropertyDefaultName") & " " & _ID
         _Owner = ""
         _UpdPntErrors = -1
@@ -126,7 +126,7 @@ Public Class ElriMexQuery
         _PrjID = aFromQry.PrjID
         _PrjName = aFromQry.PrjName
         _QryDesc = EnumDesc.XtnQuery
-        _ID = aFromQry.Database.Queries.newXtnQeryID()
+        _ID = aFromQry.Database.Queries.newXtnQueryID()
         _Name = ElriMexModule.gElriMex.GetResTerm("qryPropertyDefaultName") & " " & _ID
         _Owner = ""
         _UpdPntErrors = -1
@@ -163,7 +163,7 @@ Public Class ElriMexQuery
         End If
 
         _QryDesc = aQryDesc
-        _ID = aDatabase.Queries.newXtnQeryID()
+        _ID = aDatabase.Queries.newXtnQueryID()
         _Desc = aDesc
         _Name = aName
 
@@ -200,7 +200,7 @@ Public Class ElriMexQuery
                         qINVID = "{2}{1}_LOC_LOCREG.INVID, "
                     End If
 
-                    qryTyp = Me.Database.getDbSql("Qry_LocGType_BASTAB", qprjID, CStr(IIf(aDesc = "", "%", aDesc)), aBASTAB_INVID, qINVID)
+                    qryTyp = Me.Database.getDbSql("Qry_LocGType_BASTAB", qprjID, aDesc, aBASTAB_INVID, qINVID)
                 End If
             Case EnumDesc.MesGType
                 ' aDesc has the form "<value>@<suffix>": "ABC@XY" uses template
@@ -663,7 +663,7 @@ Public Class ElriMexQuery
         Get
             ' The same string is written as "XtnID" into every layer extension this query
             ' creates.
-            Return CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString()
+            Return ElriMexBase.Item.ExtensionUID.Value.ToString()
         End Get
     End Property
 
@@ -696,7 +696,6 @@ Public Class ElriMexQuery
     ''' shows ExCode for GlqGType.
     ''' </summary>
     Public Sub except(ByVal Code As Integer)
-        Dim isChanged As Boolean = Not (ExCode = Code)
         _ExCode = Code
         SetExMess()
     End Sub
@@ -753,7 +752,6 @@ Public Class ElriMexQuery
     ''' stored.
     ''' </summary>
     Friend Sub SetQueryExtent(ByRef aMap As IMap, Optional ByVal aExtentType As oxModul.elrimexQueryExtentType = oxModul.elrimexQueryExtentType.NotSpecified)
-        Dim pActiveView As IActiveView
         Dim pEnvelope As esriGeometry.IEnvelope
         Dim pMap As IMap
         Dim lExtentType As oxModul.elrimexQueryExtentType
@@ -797,7 +795,6 @@ Public Class ElriMexQuery
             ' With no map available, nothing is stored and the previous extent remains.
             If pMap IsNot Nothing Then
                 pEnvelope = TransformEnvelope(pMap)
-                pActiveView = CType(pMap, IActiveView)
 
                 _QryExtentType = lExtentType
                 _QryExtentXmax = pEnvelope.XMax
@@ -830,7 +827,6 @@ Public Class ElriMexQuery
         Dim pActiveView As IActiveView = CType(aMap, IActiveView)
         Dim pGeometry As esriGeometry.IGeometry2
         Dim pGeoTrans As esriGeometry.IGeoTransformation
-        Dim pEnvelope As esriGeometry.IEnvelope
         Dim pSrefFrom, pSrefTo As esriGeometry.ISpatialReference3
         Dim pPcsFrom, pPcsTo As esriGeometry.IProjectedCoordinateSystem5
 
@@ -862,8 +858,7 @@ Public Class ElriMexQuery
             pGeometry = CType(pActiveView.Extent, esriGeometry.IGeometry2)
         End Try
 
-        pEnvelope = pGeometry.Envelope
-        Return pEnvelope
+        Return pGeometry.Envelope
     End Function
 
     ''' <summary>
@@ -1021,9 +1016,9 @@ Public Class ElriMexQuery
         Private mCfg As ElriMexXtn.ocSettings
         Private _ObjTag As ElriMexQuery
 
-        Public Sub New(ByRef aFromObjcet As ElriMexQuery)
+        Public Sub New(ByRef aFromObject As ElriMexQuery)
             mCfg = ElriMexXtn.ocSettings.GetSelf()
-            _ObjTag = aFromObjcet
+            _ObjTag = aFromObject
             Refresh()
         End Sub
 
@@ -1224,18 +1219,18 @@ Public Class ElriMexQuery
 
         Public Sub OnPropertyValueChanged(ByVal s As Object, ByVal e As System.Windows.Forms.PropertyValueChangedEventArgs) Implements AGS.CPropertyUI.ICPropertySet.OnPropertyValueChanged
             Try
-                Dim xhanged As Boolean
+                Dim changed As Boolean
                 ' Matched by DisplayName, so renaming the "Spatial Reference" attribute moves
                 ' it to the late-bound Else comparison.
                 Select Case e.ChangedItem.Label
                     Case "Spatial Reference"
-                        xhanged = Not AGS.agsCommon.CompareSpatialReferences(CType(e.OldValue, ESRI.ArcGIS.Geometry.ISpatialReference), CType(e.ChangedItem.Value, ESRI.ArcGIS.Geometry.ISpatialReference))
+                        changed = Not AGS.agsCommon.CompareSpatialReferences(CType(e.OldValue, ESRI.ArcGIS.Geometry.ISpatialReference), CType(e.ChangedItem.Value, ESRI.ArcGIS.Geometry.ISpatialReference))
                     Case Else
-                        xhanged = (e.OldValue <> e.ChangedItem.Value)
+                        changed = (e.OldValue <> e.ChangedItem.Value)
                 End Select
 
                 ' IsChanged stays True until Refresh or Apply.
-                Me._IsChanged = Me._IsChanged Or xhanged
+                Me._IsChanged = Me._IsChanged Or changed
             Catch ex As Exception
 
             End Try
@@ -1243,9 +1238,7 @@ Public Class ElriMexQuery
 #End Region
 
         Private Function CloneProperty(ByVal aClone As ESRI.ArcGIS.esriSystem.IClone) As ESRI.ArcGIS.esriSystem.IClone
-            Dim clonedclone As ESRI.ArcGIS.esriSystem.IClone = aClone.Clone
-
-            Return clonedclone
+            Return aClone.Clone
         End Function
 
     End Class
@@ -1297,7 +1290,7 @@ Public Class ElriMexQuery
             Dim aoLayerX As ILayerExtensions
             Dim aoObj As IPropertySet2
             Dim strVal As String = ""
-            Dim strXtnUID As String = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString
+            Dim strXtnUID As String = ElriMexBase.Item.ExtensionUID.Value.ToString
 
             aoLayerX = CType(Me._Lyr, ILayerExtensions)
             For i As Integer = 0 To aoLayerX.ExtensionCount - 1
@@ -1387,7 +1380,7 @@ Public Class ElriMexQuery
         Public Sub RemoveLayerExtension()
             Dim aoLayerX As ILayerExtensions
             Dim aoObj As IPropertySet2
-            Dim strXtnUID As String = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString
+            Dim strXtnUID As String = ElriMexBase.Item.ExtensionUID.Value.ToString
 
             aoLayerX = CType(Me._Lyr, ILayerExtensions)
             For i As Integer = 0 To aoLayerX.ExtensionCount - 1
@@ -1417,12 +1410,12 @@ Public Class ElriMexQuery
             Dim aoObj As IPropertySet2
             Dim strUID As String
             aoUID.Value = "{E156D7E5-22AF-11D3-9F99-00C04F6BC78E}"
-            Dim strXtnUID As String = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString()
+            Dim strXtnUID As String = ElriMexBase.Item.ExtensionUID.Value.ToString()
             Dim aoMxDoc As ESRI.ArcGIS.ArcMapUI.IMxDocument = CType(ElriMexModule.gElriMex.Application.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
 
             For i As Integer = 0 To aoMxDoc.Maps.Count - 1
                 If aoMxDoc.Maps(i).LayerCount > 0 Then
-                    aoEnumLayer = CType(aoMxDoc.Maps(i).Layers(aoUID, True), IEnumLayer)
+                    aoEnumLayer = aoMxDoc.Maps(i).Layers(aoUID, True)
                     aoLayer = CType(aoEnumLayer.Next(), ILayer2)
                     Do While Not aoLayer Is Nothing
                         aoLayerX = CType(aoLayer, ILayerExtensions)
@@ -1447,12 +1440,7 @@ Public Class ElriMexQuery
         End Function
 
         Public Shared Function Collection(ByVal QryUID As String) As System.Collections.Generic.List(Of MapLyrReference)
-            Dim tmpMapLyr, newMlyrCol As System.Collections.Generic.List(Of MapLyrReference)
-
-            tmpMapLyr = Collection()
-            newMlyrCol = tmpMapLyr.FindAll(Function(MLR As MapLyrReference) MLR.QryUID = QryUID)
-
-            Return newMlyrCol
+            Return Collection().FindAll(Function(MLR As MapLyrReference) MLR.QryUID = QryUID)
         End Function
     End Class
 
@@ -1465,8 +1453,7 @@ Public Class ElriMexQuery
     ''' </summary>
     Public Sub ShowFrmProperty() Implements IElriMexTreeNode.ShowFrmProperty
         Dim frmProp As ElriMexFrmProperty = ElriMexModule.gElriMex.FrmProp
-        Dim aQuery As ElriMexQuery = Me
-        Dim propSet As AGS.CPropertyUI.ICPropertySet = New ElriMexQuery.Settings(aQuery)
+        Dim propSet As AGS.CPropertyUI.ICPropertySet = New ElriMexQuery.Settings(Me)
         frmProp.ShowPropSet(propSet)
     End Sub
 
@@ -1477,21 +1464,21 @@ Public Class ElriMexQuery
         ' Kinds not listed here (groups, None, Unknown) get image index 0.
         Select Case Me.QryDesc
             Case EnumDesc.LocGType
-                imgIdx = 16
+                imgIdx = ImgElriMex_16.Objects
             Case EnumDesc.LocQuery
-                imgIdx = 33
+                imgIdx = ImgElriMex_16.QueryLock
             Case EnumDesc.GlqGType
                 If Me.ExCode = 0 Then
-                    imgIdx = 22
+                    imgIdx = ImgElriMex_16.QueryGLQ
                 Else
-                    imgIdx = 23
+                    imgIdx = ImgElriMex_16.QueryGLQ_Exclamation
                 End If
             Case EnumDesc.MesGType
-                imgIdx = 18
+                imgIdx = ImgElriMex_16.MPoints
             Case EnumDesc.MesQuery
-                imgIdx = 33
+                imgIdx = ImgElriMex_16.QueryLock
             Case EnumDesc.XtnQuery
-                imgIdx = 20
+                imgIdx = ImgElriMex_16.Query
         End Select
 
         aNode = New System.Windows.Forms.TreeNode(Me.Label, imgIdx, imgIdx)
@@ -1853,7 +1840,7 @@ Public Class ElriMexQuery
         For i As Integer = 0 To pLayerX.ExtensionCount - 1
             Try
                 pPropSet = CType(pLayerX.Extension(i), IPropertySet2)
-                If pPropSet.GetProperty("XtnID") = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString Then
+                If pPropSet.GetProperty("XtnID") = ElriMexBase.Item.ExtensionUID.Value.ToString Then
                     dbID = CStr(pPropSet.GetProperty("DBID"))
                     aDatabase = ElriMexModule.gElriMex.Databases.Find(Function(aDb As ElriMexDatabase) aDb.GUID = dbID)
                 End If
@@ -1883,7 +1870,7 @@ Public Class ElriMexQuery
             Dim qryGUID As String
             Try
                 pPropSet = CType(pLayerX.Extension(i), IPropertySet2)
-                If pPropSet.GetProperty("XtnID") = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.IUID).Value.ToString Then
+                If pPropSet.GetProperty("XtnID") = ElriMexBase.Item.ExtensionUID.Value.ToString Then
                     qryGUID = CStr(pPropSet.GetProperty("GUID"))
                     aQuery = ElriMexModule.gElriMex.Databases.FindQuery(qryGUID)
                 End If
@@ -1945,9 +1932,6 @@ Public Class ElriMexQuery
         Dim xDataset As IDataset
         Dim xFwSpace As IFeatureWorkspace
 
-        Dim ex1 As Exception
-        Dim ex2 As Exception
-
         If Not Me._aoFClass Is Nothing Then
             'Erst mal löschen, dann kommt der Rest ...
             Try
@@ -1982,13 +1966,10 @@ Public Class ElriMexQuery
                     End Try
 
                 Catch ex As Exception
-                    ex1 = ex
                 End Try
 
             Catch ex As Exception
-                ex2 = ex
-
-                ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.DeleteFClass:: Error on deleting dataset {0}", Me.QryName), ex2.Message, ex2.StackTrace)
+                ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.DeleteFClass:: Error on deleting dataset {0}", Me.QryName), ex.Message, ex.StackTrace)
 
             End Try
 
@@ -2153,7 +2134,7 @@ Public Class ElriMexQuery
 
                     aNewFieldsEdit.AddField(aNewFieldEdit)
 
-                    aNewField = CType(aNewFieldEdit, IField)
+                    aNewField = aNewFieldEdit
 
                     ' Maps the result column name to the feature class field name for
                     ' FClassUpdate; the name the field checker gives it replaces it below. A
@@ -2228,7 +2209,6 @@ Public Class ElriMexQuery
                 End With
 
                 aNewFields = New FieldsClass
-                aNewFieldsEdit = New FieldsClass
                 aNewFieldsEdit = CType(aNewFields, IFieldsEdit)
 
                 For Each schemRow As System.Data.DataRow In rdr.GetSchemaTable.Rows
@@ -2278,10 +2258,6 @@ Public Class ElriMexQuery
     Public Sub FClassHide()
         Dim xDataset As IDataset
 
-        Dim xErMesg1 As Exception
-        Dim xErMesg2 As Exception
-        Dim xErMesg3 As Exception
-
         If Me.FClassCanCreate = False Then
             Throw New ApplicationException(String.Format("ElriMexQuery.FClassHide:: Unable to hide FClass {0} of Query {1}", Me.QryName, Me.Name))
         End If
@@ -2297,7 +2273,6 @@ Public Class ElriMexQuery
                 xDataset.Delete()
                 Me._aoFClass = Nothing
             Catch ex As Exception
-                xErMesg1 = ex
                 ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.DeleteFClass:: Unable to delete dataset {0}", Me.QryName), ex.Message, ex.StackTrace)
             End Try
         Else
@@ -2316,16 +2291,13 @@ Public Class ElriMexQuery
                             ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.HideFClass:: Dataset {0} exists, but can't be deleted", Me.QryName))
                         End If
                     Catch ex As Exception
-                        xErMesg2 = ex
                         ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.HideFClass:: Error on deleting dataset {0}", Me.QryName), ex.Message, ex.StackTrace)
                     End Try
 
                 Catch ex As Exception
-                    xErMesg2 = ex
                 End Try
 
             Catch ex As Exception
-                xErMesg3 = ex
                 ElriMexModule.gElriMex.Log.Critical(String.Format("ElriMexQuery.HideFClass:: Error on deleting dataset {0}", Me.QryName), ex.Message, ex.StackTrace)
             End Try
         End If
@@ -2553,7 +2525,6 @@ Public Class ElriMexQuery
             Me._UpdPntErrors = CInt(xNoGeometry)
 
         Catch ex As Exception
-            Dim Reason As String = Reflection.MethodBase.GetCurrentMethod().Name
             ElriMexModule.gElriMex.Log.Message = String.Format(ElriMexModule.gElriMex.GetResTerm("dlgMsg_Com_CriticalError"), vbNewLine, Reflection.MethodBase.GetCurrentMethod().Name)
             ElriMexModule.gElriMex.Log.Message = String.Format(ElriMexModule.gElriMex.GetResTerm("dlgMsg_Qry_CriticalError"), vbNewLine, ElriMexModule.gElriMex.Log.Message, Me._QryDesc.ToString, Me.Name)
             ElriMexModule.gElriMex.Log.Critical(ElriMexModule.gElriMex.Log.Message, ex.Message, ex.StackTrace)
@@ -2637,7 +2608,6 @@ Public Class ElriMexQuery
         Dim strShapeFieldName As String
         Dim pValidatedFields As IFields
         Dim pWorkspace2 As IWorkspace2 = TryCast(pWorkspace, IWorkspace2)
-        Dim pField As IField
         Dim pFieldEdit As IFieldEdit
         Dim pFieldsEdit As IFieldsEdit
 
@@ -2664,7 +2634,6 @@ Public Class ElriMexQuery
 
         For i = 0 To pFields.FieldCount - 1
             If pFields.Field(i).Type = esriFieldType.esriFieldTypeGeometry Then
-                pField = pFields.Field(i)
                 pFieldsEdit = CType(pFields, IFieldsEdit)
                 pFieldEdit = CType(pFields.Field(i), IFieldEdit)
                 pFieldEdit.GeometryDef = pShapeField.GeometryDef
@@ -2755,14 +2724,14 @@ Public Class ElriMexQuery
         ''' </summary>
         Public Sub update(ByRef aDatabase As ElriMexDatabase, ByVal aPrjID As String, ByVal aPrjName As String, ByVal aDesc As String, ByVal aID As Long, ByVal aName As String, Optional ByVal aOwner As String = "")
             Dim UpdateQuery As New ElriMexQuery(aDatabase, aPrjID, aPrjName, aDesc, aID, aName, aOwner)
-            Dim idx As Long
+            Dim idx As Integer
 
             idx = Me.IndexOf(UpdateQuery)
 
             If idx = -1 Then
                 Me.Add(UpdateQuery)
             Else
-                Me.Item(CInt(idx)).update(UpdateQuery)
+                Me.Item(idx).update(UpdateQuery)
             End If
         End Sub
 
@@ -2770,15 +2739,15 @@ Public Class ElriMexQuery
             Return Me.FindAll(Function(p As ElriMexQuery) p._PrjID = aPrjID And p._QryDesc = aDesc)
         End Function
 
-        Public Function findQryWihtFClasses() As List(Of ElriMexQuery)
+        Public Function findQryWithFClasses() As List(Of ElriMexQuery)
             Return Me.FindAll(Function(qry As ElriMexQuery) (qry._State And EnumState.FClassExists) <> 0)
         End Function
 
-        Public Function findQryWihtFClasses(ByVal aPrjID As String) As List(Of ElriMexQuery)
+        Public Function findQryWithFClasses(ByVal aPrjID As String) As List(Of ElriMexQuery)
             Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso (qry._State And EnumState.FClassExists) <> 0)
         End Function
 
-        Public Function findQryWihtFClasses(ByVal aPrjID As String, ByVal aDesc As EnumDesc) As List(Of ElriMexQuery)
+        Public Function findQryWithFClasses(ByVal aPrjID As String, ByVal aDesc As EnumDesc) As List(Of ElriMexQuery)
             ' A pure class value matches every kind of that class by bit test, e.g. LocClass
             ' matches LocGType because &H102 And &H100 = &H100. None also counts as a class
             ' and matches every query.
@@ -2790,26 +2759,26 @@ Public Class ElriMexQuery
             End If
         End Function
 
-        Public Function findQryWihtCurrentExtent() As List(Of ElriMexQuery)
+        Public Function findQryWithCurrentExtent() As List(Of ElriMexQuery)
             ' Uses the effective QryExtent, so ParentExtent queries count when the setting
             ' resolves to CurrentExtent.
-            Return Me.FindAll(Function(qry As ElriMexQuery) Not ((CInt(qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
+            Return Me.FindAll(Function(qry As ElriMexQuery) Not (((qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
         End Function
 
-        Public Function findQryWihtCurrentExtent(ByVal aPrjID As String) As List(Of ElriMexQuery)
-            Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso Not ((CInt(qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
+        Public Function findQryWithCurrentExtent(ByVal aPrjID As String) As List(Of ElriMexQuery)
+            Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso Not (((qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
         End Function
 
-        Public Function findQryWihtCurrentExtent(ByVal aPrjID As String, ByVal aDesc As EnumDesc) As List(Of ElriMexQuery)
+        Public Function findQryWithCurrentExtent(ByVal aPrjID As String, ByVal aDesc As EnumDesc) As List(Of ElriMexQuery)
             If (aDesc And EnumDesc.ClsMask) = aDesc Then
                 'Class selected...
-                Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso (qry._QryDesc And aDesc) = aDesc AndAlso Not ((CInt(qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
+                Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso (qry._QryDesc And aDesc) = aDesc AndAlso Not (((qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
             Else
-                Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso (qry._QryDesc = aDesc) AndAlso Not ((CInt(qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
+                Return Me.FindAll(Function(qry As ElriMexQuery) (qry._PrjID = aPrjID) AndAlso (qry._QryDesc = aDesc) AndAlso Not (((qry._State And EnumState.FClassExists) = 0) OrElse (qry.QryExtent <> oxModul.elrimexQueryExtentType.CurrentExtent)))
             End If
         End Function
 
-        Public Function newXtnQeryID() As Integer
+        Public Function newXtnQueryID() As Integer
             ' Highest XtnQuery ID + 1; other kinds count as 0, so the first Xtn query gets 1.
             ' IDs {1, 4} give 5; gaps are not reused.
             Return CInt(1 + Me.Max(Function(qry As ElriMexQuery) IIf(qry._QryDesc = EnumDesc.XtnQuery, qry._ID, 0)))
@@ -2834,13 +2803,11 @@ Public Class ElriMexQuery
 
         'ReplaceFClasses
         Public Sub ReplaceFClasses()
-            Dim qryFClass As IFeatureClass
             Dim exMsg As String = ""
             ' The reference is dropped so FClassUpdate rebuilds the class; layers are then
             ' pointed at the new one. Update warnings of all queries are joined into one
             ' exception.
             For Each pXtnQuery As ElriMexQuery In Me.FindAll(Function(qry As ElriMexQuery) (qry._State And EnumState.FClassExists) <> 0) 'Replace FeatureClass from Layer (asumed, that layer exsists)
-                qryFClass = pXtnQuery._aoFClass
                 pXtnQuery._aoFClass = Nothing
                 Try
                     pXtnQuery.FClassUpdate()
@@ -2851,8 +2818,6 @@ Public Class ElriMexQuery
                 For Each pMapFLyr As ElriMexQuery.MapLyrReference In pXtnQuery.MapLyrRefCollection()
                     pMapFLyr.SetDataSource(pXtnQuery._aoFClass)
                 Next
-
-                qryFClass = Nothing
 
             Next
 

@@ -77,9 +77,9 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
                 If m_extension Is Nothing Then m_extension = ElriMexExtension.GetElriMexExtension
                 If ElriMexExtension.IsEnabled Then
                     ' Enabled only when a query-extent map is available and
-                    ' ExistsQryWihtCurrentExtent is true; any failure disables the command.
+                    ' ExistsQryWithCurrentExtent is true; any failure disables the command.
                     Return CBool(Not m_extension.GetQueryExtentMap(False) Is Nothing _
-                        AndAlso gElriMex.Databases.ExistsQryWihtCurrentExtent)
+                        AndAlso gElriMex.Databases.ExistsQryWithCurrentExtent)
                 Else
                     Return False
                 End If
