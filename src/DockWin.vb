@@ -32,13 +32,13 @@ Partial Public Class DockWin
             If (aDatabase.State And ElriMexDatabase.EnumState.DbsUsed) <> 0 Then
                 TVwDatabases_UpdateNode(aDatabase)
             Else
-                Dim aItem As ToolStripItem = ConMenDatabaseAdd.Items.Add(aDatabase.Name, ImgList(ImgElriMex_16.Database), AddressOf MnuDbsAdd_Click)
+                Dim aItem As ToolStripItem = ConMenDatabaseAdd.Items.Add(aDatabase.Name, TreeImage(ImgElriMex_16.Database), AddressOf MnuDbsAdd_Click)
                 aItem.Name = aDatabase.GUID
                 aItem.Tag = aDatabase
             End If
         Next
         If ConMenDatabaseAdd.Items.Count > 0 Then ConMenDatabaseAdd.Items.Add(New ToolStripSeparator)
-        ConMenDatabaseAdd.Items.Add(gElriMex.GetResTerm("dbsTNodeAdd"), ImgList(ImgElriMex_16.DatabaseAdd), AddressOf MnuDbsAddFile_Click)
+        ConMenDatabaseAdd.Items.Add(gElriMex.GetResTerm("dbsTNodeAdd"), TreeImage(ImgElriMex_16.DatabaseAdd), AddressOf MnuDbsAddFile_Click)
         If aSelected >= 0 AndAlso aSelected < TVwDatabases.Nodes.Count Then TVwDatabases.SelectedNode = TVwDatabases.Nodes(aSelected)
         TVwDatabases.EndUpdate()
     End Sub
@@ -129,7 +129,7 @@ Partial Public Class DockWin
     End Sub
 
     ''' <summary>An image of the tree's image list (made once in InitializeComponent).</summary>
-    Private Function ImgList(ByVal aImg As ImgElriMex_16) As Image
+    Private Function TreeImage(ByVal aImg As ImgElriMex_16) As Image
         Return TVwDatabases.ImageList.Images(aImg)
     End Function
 #End Region

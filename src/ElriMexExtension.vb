@@ -209,7 +209,7 @@ Public NotInheritable Class ElriMexExtension
         Catch ex As GoQueryUpdateException
             MsgBox(ex.Message, MsgBoxStyle.Exclamation, GetResTitle("dlgTitel_Qry_GeomError", ""))
         Finally
-            m_DocState = goxtnDocState.goxtbDSOpened
+            m_DocState = goxtnDocState.goxtnDSOpened
         End Try
         If DockWin IsNot Nothing Then DockWin.TVwDatabases_Refresh(0)
     End Sub
@@ -290,7 +290,7 @@ Public NotInheritable Class ElriMexExtension
     ''' Text of a resource term in the settings' language; the key itself when there is none.
     ''' </summary>
     Friend Function GetResTerm(ByVal aKey As String) As String
-        Dim strRes As String = My.Resources.xxx.ResourceManager.GetString(aKey, GetResCulture)
+        Dim strRes As String = My.Resources.Terms.ResourceManager.GetString(aKey, GetResCulture)
         Return If(strRes, aKey)
     End Function
 
@@ -300,7 +300,7 @@ Public NotInheritable Class ElriMexExtension
     ''' </summary>
     Friend Function GetResTitle(Optional ByVal aKey As String = "", Optional ByVal aDefault As String = "") As String
         Dim strTitle As String = Nothing
-        If Not String.IsNullOrEmpty(aKey) Then strTitle = My.Resources.xxx.ResourceManager.GetString(aKey, GetResCulture)
+        If Not String.IsNullOrEmpty(aKey) Then strTitle = My.Resources.Terms.ResourceManager.GetString(aKey, GetResCulture)
         If String.IsNullOrEmpty(strTitle) Then strTitle = aDefault
         If String.IsNullOrEmpty(strTitle) Then Return ElriMexXtn.ocSettings.AppPrefix
         Return String.Format("{0} - {1}", ElriMexXtn.ocSettings.AppPrefix, strTitle)

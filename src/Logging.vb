@@ -3,7 +3,7 @@
 ''' </summary>
 Public Class Logging
     Public Enum EnumHandler
-        Debuggging = 0
+        Debugging = 0
         FileHandler = 1
     End Enum
 
@@ -16,7 +16,7 @@ Public Class Logging
         None = 50
     End Enum
 
-    Private _Handler As EnumHandler = EnumHandler.Debuggging
+    Private _Handler As EnumHandler = EnumHandler.Debugging
     Private _Level As EnumLevel = EnumLevel.Message
     Private _Format As String
     Friend Message As String
@@ -33,7 +33,7 @@ Public Class Logging
 
             ' Quoted separators keep the stamp independent of culture. Time only is 12
             ' characters; the file handler's date prefix makes it 23.
-            lTime = DateTime.Now.ToString(IIf(_Handler = EnumHandler.Debuggging, "", "yyyy'-'MM'-'dd' '") & "HH':'mm':'ss'.'fff")
+            lTime = DateTime.Now.ToString(IIf(_Handler = EnumHandler.Debugging, "", "yyyy'-'MM'-'dd' '") & "HH':'mm':'ss'.'fff")
 
             ' The level name is left-aligned in a 12-character column so messages line up.
             lLst.Add(String.Format("{0} {1,-12} {2}", lTime, aLevel.ToString, aMessage))

@@ -19,7 +19,6 @@ Public Class OcElriMexRootEditor
         If context Is Nothing = False AndAlso context.Instance Is Nothing = False AndAlso provider Is Nothing = False Then
             Me.service = CType(provider.GetService(GetType(IWindowsFormsEditorService)), IWindowsFormsEditorService)
 
-            Dim m_pGxDialog As IGxDialog = New GxDialogClass
             If Me.service Is Nothing = False Then
                 Execute(value)
             End If
@@ -71,12 +70,12 @@ Public Class OcElriMexRootEditor
             pGxObject = pEnumGxObject.Next
             pFileInfo = New IO.FileInfo(pGxObject.FullName)
             ' The folder of the chosen file is stored, not the file path.
-            Dim aFile As String = My.Computer.FileSystem.GetParentPath(pFileInfo.FullName)
+            Dim aFolder As String = My.Computer.FileSystem.GetParentPath(pFileInfo.FullName)
             ' In the form the setting keeps (trailing separator): Mono's grid reports a change only when
             ' the property then holds the very value the editor returned.
-            ElriMexConfiguration.IsElriMexRoot(aFile)
+            ElriMexConfiguration.IsElriMexRoot(aFolder)
 
-            value = aFile
+            value = aFolder
 
         End If
 

@@ -92,13 +92,13 @@ Public Enum enumComToolType
     ''' <summary>
     ''' Values act as bit flags, with 1, 2, 4 and 8 as single bits combined by Or.
     ''' </summary>
-    Unkown = 0
+    Unknown = 0
     JumpRequired = 1
     GloRequired = 2
     ''' <summary>
     ''' JumpHotlink is 5, the JumpRequired bit plus the ToolHotlink bit.
     ''' </summary>
-    JumpHotlink = 1 + 4
+    JumpHotlink = JumpRequired Or ToolHotlink
     ToolHotlink = 4
     ToolSelection = 8
 End Enum
@@ -137,7 +137,7 @@ Friend Enum goxtnDocState
     goxtnDSOnLoad
     goxtnDSLoaded
     goxtnDSOnOpen
-    goxtbDSOpened
+    goxtnDSOpened
 End Enum
 
 

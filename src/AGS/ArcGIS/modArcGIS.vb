@@ -23,8 +23,6 @@ Module modArcGIS
         ' that does not.
         aGeoDataset = aLayer
 
-        Dim svrSpatialReference As ISpatialReference
-        Dim cltSpatialReference As ISpatialReference
 
         Dim svrSpatialReference3 As ISpatialReference3
         Dim cltSpatialReference3 As ISpatialReference3
@@ -129,8 +127,6 @@ Module modArcGIS
         outDirection = esriTransformDirection.esriTransformForward
         outGeoTransformation = Nothing
 
-        Dim svrSpatialReference As ISpatialReference
-        Dim cltSpatialReference As ISpatialReference
 
         Dim svrSpatialReference3 As ISpatialReference3
         Dim cltSpatialReference3 As ISpatialReference3
@@ -234,8 +230,6 @@ Module modArcGIS
         outDirection = esriTransformDirection.esriTransformForward
         outGeoTransformation = Nothing
 
-        Dim svrSpatialReference As ISpatialReference
-        Dim cltSpatialReference As ISpatialReference
 
         Dim svrSpatialReference3 As ISpatialReference3
         Dim cltSpatialReference3 As ISpatialReference3

@@ -10,7 +10,7 @@ Namespace My.Resources
     '''</summary>
     <Global.System.CodeDom.Compiler.GeneratedCodeAttribute("System.Resources.Tools.StronglyTypedResourceBuilder", "4.0.0.0"), _
      Global.System.Diagnostics.DebuggerNonUserCodeAttribute()> _
-    Friend Class xxx
+    Friend Class Terms
 
         Private Shared resourceMan As Global.System.Resources.ResourceManager
 
@@ -27,7 +27,7 @@ Namespace My.Resources
         Friend Shared ReadOnly Property ResourceManager() As Global.System.Resources.ResourceManager
             Get
                 If Object.ReferenceEquals(resourceMan, Nothing) Then
-                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("ArcMapClassElriMex.xxx", GetType(xxx).Assembly)
+                    Dim temp As Global.System.Resources.ResourceManager = New Global.System.Resources.ResourceManager("ArcMapClassElriMex.Terms", GetType(Terms).Assembly)
                     resourceMan = temp
                 End If
                 Return resourceMan
