@@ -12,18 +12,13 @@ Imports ArcMapClassElriMex.ElriMexXtn
 Imports System.IO
 
 ''' <summary>
-''' Toolbar command that opens the extension's settings dialog. The GUIDs in these attributes must
-''' match the constants below, or the COM registration and any saved toolbar layouts stop finding
-''' the command.
+''' Toolbar command that opens the extension's settings dialog.
 ''' </summary>
-<Microsoft.VisualBasic.ComClass("3bab9216-f0f2-48e1-8fd8-67dbf9a94d25", "fccff043-33e0-4105-9445-7c5e0a75d8a7", "c8e1db47-c30b-431c-9ae9-a363c74f9452"), _
+<Microsoft.VisualBasic.ComClass(cmdXtnConf.ClassId, cmdXtnConf.InterfaceId, cmdXtnConf.EventsId), _
  ProgId("ArcMapClassElriMex.cmdXtnConf")> _
 Public NotInheritable Class cmdXtnConf
     Inherits BaseCommand
 
-    ''' <summary>
-    ''' These three IDs must stay equal to the values in the ComClass attribute.
-    ''' </summary>
     Public Const ClassId As String = "3bab9216-f0f2-48e1-8fd8-67dbf9a94d25"
     Public Const InterfaceId As String = "fccff043-33e0-4105-9445-7c5e0a75d8a7"
     Public Const EventsId As String = "c8e1db47-c30b-431c-9ae9-a363c74f9452"
@@ -80,7 +75,7 @@ End Class
 ''' Command that lets the user pick a configuration file and load it into the user properties.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfOpen")> _
-<ComClass("e233a29f-3af5-4797-8d6a-40661e2d8e24", "315bc7e4-eaf2-448a-8b5e-1399f3c1f264", "137c5aef-0e9e-4970-ab5c-1ce9a6ab5e52")> _
+<ComClass(cmdXtnConfOpen.ClassId, cmdXtnConfOpen.InterfaceId, cmdXtnConfOpen.EventsId)> _
 Public NotInheritable Class cmdXtnConfOpen
     Inherits BaseCommand
 
@@ -91,7 +86,6 @@ Public NotInheritable Class cmdXtnConfOpen
     Public Sub New()
 
         Dim gdExtension As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
-        m_category = "ElriMex"
         m_caption = "Config-File load"
         m_message = "to select and load a Config-File"
         m_toolTip = "Config-File load"
@@ -151,7 +145,7 @@ End Class
 ''' Command that reloads the last saved user settings from the user file.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfReset")> _
-<ComClass("3aba364a-73ef-483c-845b-c24a9a216f79", "eb5e7011-9f8a-48e9-b3f2-bf4a8b686baa", "f1deae63-c2e7-4777-9f43-ded3e77a956f")> _
+<ComClass(cmdXtnConfReset.ClassId, cmdXtnConfReset.InterfaceId, cmdXtnConfReset.EventsId)> _
 Public NotInheritable Class cmdXtnConfReset
     Inherits BaseCommand
 
@@ -162,7 +156,6 @@ Public NotInheritable Class cmdXtnConfReset
     Public Sub New()
 
         Dim gdExtension As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
-        m_category = "ElriMex"
         m_caption = "Config-File reset"
         m_message = "to reset the last saved user settings"
         m_toolTip = "Config-File reset"
@@ -174,11 +167,6 @@ Public NotInheritable Class cmdXtnConfReset
             MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfReset_ToolTip")
         End If
         MyBase.m_name = "ElriMex_cmdXtnConfReset"
-
-        Try
-        Catch ex As Exception
-            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
-        End Try
     End Sub
 
 #Region "ESRI generated code"
@@ -232,7 +220,7 @@ End Class
 ''' Command that writes the user properties back to the configuration file currently loaded.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfSave")> _
-<ComClass("d5f82940-128a-4de1-8a03-69f54bf37ac2", "49b0cc07-0383-4036-9c71-bea7263e1786", "bc793e9c-b8cd-4b5b-9a04-9598087e5145")> _
+<ComClass(cmdXtnConfSave.ClassId, cmdXtnConfSave.InterfaceId, cmdXtnConfSave.EventsId)> _
 Public NotInheritable Class cmdXtnConfSave
     Inherits BaseCommand
 
@@ -244,7 +232,6 @@ Public NotInheritable Class cmdXtnConfSave
 
 
         Dim gdExtension As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
-        m_category = "ElriMex"
         m_caption = "Config-File save"
         m_message = "to save the current Config-File"
         m_toolTip = "Config-File save"
@@ -312,7 +299,7 @@ End Class
 ''' Command that writes the user properties to a new file chosen by the user.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnConfSaveAs")> _
-<ComClass("32624924-c920-4c42-aa9b-e12a2eb219e7", "9faad0d1-96e9-4a1e-999c-f17ee115d2a4", "e5d20ff3-4c37-4996-b2b9-971cde4054a6")> _
+<ComClass(cmdXtnConfSaveAs.ClassId, cmdXtnConfSaveAs.InterfaceId, cmdXtnConfSaveAs.EventsId)> _
 Public NotInheritable Class cmdXtnConfSaveAs
     Inherits BaseCommand
 
@@ -324,7 +311,6 @@ Public NotInheritable Class cmdXtnConfSaveAs
 
 
         Dim gdExtension As ElriMexExtension = ElriMexExtension.GetElriMexExtension()
-        m_category = "ElriMex"
         m_caption = "Config-File save as..."
         m_message = "to save the current configuration as new Config-File"
         m_toolTip = "Config-File save as..."
@@ -336,11 +322,6 @@ Public NotInheritable Class cmdXtnConfSaveAs
             MyBase.m_toolTip = gdExtension.GetResTerm("cmdXtnConfSaveAs_ToolTip")
         End If
         MyBase.m_name = "ElriMex_cmdXtnConfSaveAs"
-
-        Try
-        Catch ex As Exception
-            System.Diagnostics.Trace.WriteLine(ex.Message, "Invalid Bitmap")
-        End Try
     End Sub
 
 #Region "ESRI generated code"

@@ -10,7 +10,7 @@ Imports ESRI.ArcGIS.ArcMapUI
 ''' Command that opens the extension's help file at its table of contents.
 ''' </summary>
 <ProgId("ArcMapClassElriMex.cmdXtnHelp"), _
-    ComClass("88b056ed-d557-4409-b0b1-d9e67874070c", "24222324-85a0-4486-a2f9-e2504d605a0a", "8d9387be-8df8-47f1-853b-3a55640cd61f")> _
+    ComClass(cmdXtnHelp.ClassId, cmdXtnHelp.InterfaceId, cmdXtnHelp.EventsId)> _
 Public NotInheritable Class cmdXtnHelp
     Inherits BaseCommand
 
@@ -116,7 +116,7 @@ End Class
 ''' <summary>
 ''' Command that shows the extension's about box.
 ''' </summary>
-<ComClass("3048bfc2-8c27-4582-b26b-0e1fafa7f5e1", "d76cb651-c13d-4bbc-a1da-9067c8faa0f4", "71494f1a-15d4-46f1-abcd-914ef7bb9f4d"), _
+<ComClass(cmdXtnInfo.ClassId, cmdXtnInfo.InterfaceId, cmdXtnInfo.EventsId), _
     ProgId("ArcMapClassElriMex.cmdXtnInfo")> _
 Public NotInheritable Class cmdXtnInfo
     Inherits BaseCommand

@@ -14,7 +14,7 @@ Public Class ElriMexProject
     Implements IEquatable(Of ElriMexProject)
     Implements IElriMexTreeNode
 
-#Region " members of Database "
+#Region " members of Project "
     Private _ID         As String
     Private _NAME       As String
     Private _ALIAS      As String
@@ -131,14 +131,14 @@ Public Class ElriMexProject
     End Function
 
     ''' <summary>
-    ''' Porject1 must not be Nothing, because the comparison is delegated to its Equals.
+    ''' Project1 must not be Nothing, because the comparison is delegated to its Equals.
     ''' </summary>
-    Public Shared Operator =(ByVal Porject1 As ElriMexProject, ByVal Porject2 As ElriMexProject) As Boolean
-        Return Porject1.Equals(Porject2)
+    Public Shared Operator =(ByVal Project1 As ElriMexProject, ByVal Project2 As ElriMexProject) As Boolean
+        Return Project1.Equals(Project2)
     End Operator
 
-    Public Shared Operator <>(ByVal Porject1 As ElriMexProject, ByVal Porject2 As ElriMexProject) As Boolean
-        Return Not Porject1.Equals(Porject2)
+    Public Shared Operator <>(ByVal Project1 As ElriMexProject, ByVal Project2 As ElriMexProject) As Boolean
+        Return Not Project1.Equals(Project2)
     End Operator
 
 
@@ -228,48 +228,48 @@ Public Class ElriMexProject
     End Property
 
     Sub ShowFrmProperty() Implements IElriMexTreeNode.ShowFrmProperty
-        GElriMex.FrmProp.ShowPropSet(New Settings(Me))
+        gElriMex.FrmProp.ShowPropSet(New Settings(Me))
     End Sub
 
     Public Sub OnAppSelectLocation() Implements IElriMexTreeNode.OnAppSelectLocation
-        GElriMex.App.SelectLocation(_Database, _ID, -1)
-        GElriMex.App.ComObjectToTop()
+        gElriMex.App.SelectLocation(_Database, _ID, -1)
+        gElriMex.App.ComObjectToTop()
     End Sub
 
     Public Function GetNode() As TreeNode Implements IElriMexTreeNode.GetNode
-        Dim mImgIdx As Integer = 12
+        Dim mImgIdx As Integer = ImgElriMex_16.Project
         Dim mKey As String
         Dim mNode As New TreeNode(Label, mImgIdx, mImgIdx)
         ' The node is named by ID so the project's node can be found by key.
         mNode.Name = ID
         mNode.Tag = Me
-        mNode.ContextMenuStrip = GElriMex.DockWin.ConMenProject
+        mNode.ContextMenuStrip = gElriMex.DockWin.ConMenProject
 
         Dim mText As String
         For Each mCls In {EnumDesc.LocClass, EnumDesc.MesClass, EnumDesc.XtnClass}
-            mText = GElriMex.GetResTerm("dbsTNode" & mCls.ToString())
+            mText = gElriMex.GetResTerm("dbsTNode" & mCls.ToString())
             ' The subnode key is the project ID, "::" and the class's integer value, so each key
             ' is unique per project. The Tag holds the class so handlers can tell the subnodes
             ' apart.
             mKey = ID & "::" & CStr(CInt(mCls))
             Select Case mCls
                 Case EnumDesc.LocClass
-                    mImgIdx = 15
+                    mImgIdx = ImgElriMex_16.ObjectClass
                 Case EnumDesc.MesClass
-                    mImgIdx = 17
+                    mImgIdx = ImgElriMex_16.MPointClass
                 Case EnumDesc.XtnClass
-                    mImgIdx = 19
+                    mImgIdx = ImgElriMex_16.MXDFile
             End Select
             mNode.Nodes.Add(mKey, mText, mImgIdx, mImgIdx)
             mNode.Nodes(mKey).Tag = mCls
-            mNode.Nodes(mKey).ContextMenuStrip = GElriMex.DockWin.ConMenQuery
+            mNode.Nodes(mKey).ContextMenuStrip = gElriMex.DockWin.ConMenQuery
         Next
 
         Return mNode
     End Function
 #End Region
 
-#Region " Implementation of Interface ITreeNode "
+#Region " Implementation of Interface IElriMexTreeNode "
     Public Function OnBeforeExpand(ByRef aNode As TreeNode) As Integer Implements IElriMexTreeNode.OnBeforeExpand
         ' An already open project expands at once without reloading.
         If Me.State And StateEnum.PrjOpen Then
@@ -285,7 +285,7 @@ Public Class ElriMexProject
             aNode.SelectedImageIndex = aNode.ImageIndex
 
             Call UpdateSubTree(aNode)
-            Call GElriMex.DockWin.TVwDatabases_UpdateQryTree(aNode, EnumDesc.None)
+            Call gElriMex.DockWin.TVwDatabases_UpdateQryTree(aNode, EnumDesc.None)
             Return 0
         Else
             aNode.ImageIndex = IIf(Me.State And StateEnum.PrjUnknown, ImgElriMex_16.ProjectExclamation, ImgElriMex_16.Project)
@@ -424,7 +424,7 @@ Public Class ElriMexProject
         <Browsable(False)>
         ReadOnly Property ObjTitle As String Implements AGS.CPropertyUI.ICPropertySet.ObjTitle
             Get
-                Return GElriMex.GetResTitle("prjPropTitle", "")
+                Return gElriMex.GetResTitle("prjPropTitle", "")
             End Get
         End Property
 

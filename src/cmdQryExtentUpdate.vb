@@ -78,8 +78,8 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
                 If ElriMexExtension.IsEnabled Then
                     ' Enabled only when a query-extent map is available and
                     ' ExistsQryWithCurrentExtent is true; any failure disables the command.
-                    Return CBool(Not m_extension.GetQueryExtentMap(False) Is Nothing _
-                        AndAlso gElriMex.Databases.ExistsQryWithCurrentExtent)
+                    Return Not m_extension.GetQueryExtentMap(False) Is Nothing _
+                        AndAlso gElriMex.Databases.ExistsQryWithCurrentExtent
                 Else
                     Return False
                 End If
@@ -108,23 +108,23 @@ Partial Public NotInheritable Class cmdQryExtentUpdate
         ' refresh.
         Try
             ' Nothing means there is no map to update, and the click does nothing.
-            Dim scn As IMap = m_extension.GetQueryExtentMap(True)
+            Dim pMap As IMap = m_extension.GetQueryExtentMap(True)
 
-            If (Not scn Is Nothing) Then
+            If (Not pMap Is Nothing) Then
                 Dim Prozess As Object = AGS.agsCommon.SetMouseCursor(Nothing)
                 Dim ex As GoQueryUpdateException = Nothing
 
                 ' A query-update failure is held back so the map is still refreshed before the
                 ' warning appears.
                 Try
-                    gElriMex.Databases.QueryExtentUpdate(scn)
+                    gElriMex.Databases.QueryExtentUpdate(pMap)
                 Catch QUE As GoQueryUpdateException
                     ex = QUE
                 End Try
 
                 ' The map is redrawn through its IActiveView interface even when the update
                 ' failed.
-                Dim av As IActiveView = scn
+                Dim av As IActiveView = pMap
                 av.Refresh()
 
                 If Not ex Is Nothing Then

@@ -93,7 +93,7 @@ Public NotInheritable Class cmdQryMinScale
 
                 ' The value is discarded: the call only checks that a map is active, since
                 ' GetMapScale throws otherwise and the command is then disabled.
-                Dim scale As Double = CDbl(Me.GetMapScale())
+                Me.GetMapScale()
                 Return True
             Catch ex As Exception
                 Return False
@@ -106,20 +106,18 @@ Public NotInheritable Class cmdQryMinScale
 
         Try
             ' Overwrites any stored minimum with the scale now shown.
-            settings.QryMinScale = CDbl(Me.GetMapScale())
+            settings.QryMinScale = Me.GetMapScale()
         Catch ex As System.Exception
             MsgBox("Query MinScale konnte nicht gesetzt werde!", MsgBoxStyle.Critical, "ElriMexXtn - " & Me.Caption)
         End Try
     End Sub
 #End Region
 
-    Private Function GetMapScale() As Object
+    Private Function GetMapScale() As Double
         Dim app As ESRI.ArcGIS.Framework.IApplication = m_application
         Dim doc As ESRI.ArcGIS.ArcMapUI.IMxDocument = app.Document
         ' Throws when the activated view is not a map, such as the layout view.
         Dim map As ESRI.ArcGIS.Carto.IMap = doc.ActivatedView
-        Dim mapScale As Double = map.MapScale
-
-        Return mapScale
+        Return map.MapScale
     End Function
 End Class

@@ -98,7 +98,7 @@ Public NotInheritable Class cmdQryMinScaleZoom
                 ' Both a stored minimum above zero and an active map are required; GetMapScale
                 ' throws for any other view, and its result is discarded.
                 If m_settings.QryMinScale > 0 Then
-                    Dim scale As Double = CDbl(Me.GetMapScale())
+                    Me.GetMapScale()
                     Return True
                 End If
                 Return False
@@ -119,7 +119,6 @@ Public NotInheritable Class cmdQryMinScaleZoom
                 Dim doc As ESRI.ArcGIS.ArcMapUI.IMxDocument = app.Document
                 ' The cast fails in the layout view; the catch then reports the failure.
                 Dim map As ESRI.ArcGIS.Carto.IMap = doc.ActivatedView
-                Dim mapScale As Double = map.MapScale
 
                 ' Example: a stored value of 25000 sets the map to 1:25,000, whatever scale it
                 ' showed before.
@@ -133,12 +132,10 @@ Public NotInheritable Class cmdQryMinScaleZoom
     End Sub
 #End Region
 
-    Private Function GetMapScale() As Object
+    Private Function GetMapScale() As Double
         Dim app As ESRI.ArcGIS.Framework.IApplication = m_application
         Dim doc As ESRI.ArcGIS.ArcMapUI.IMxDocument = app.Document
         Dim map As ESRI.ArcGIS.Carto.IMap = doc.ActivatedView
-        Dim mapScale As Double = map.MapScale
-
-        Return mapScale
+        Return map.MapScale
     End Function
 End Class
