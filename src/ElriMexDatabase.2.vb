@@ -63,7 +63,7 @@ Partial Public Class ElriMexDatabase
     ''' Failed databases get the exclamation icon.
     ''' </summary>
     Public Function GetNode() As System.Windows.Forms.TreeNode Implements IElriMexTreeNode.GetNode
-        Dim ImgIdx As Integer = 7
+        Dim ImgIdx As Integer = ImgElriMex_16.Database
         ImgIdx = IIf((Me.State And EnumState.DbsFailure) <> 0, ImgElriMex_16.DatabaseExclamation, ImgIdx)
         Dim NodeKey As String
         Dim aNode As New System.Windows.Forms.TreeNode(Me.Label, ImgIdx, ImgIdx)
@@ -78,11 +78,11 @@ Partial Public Class ElriMexDatabase
             NodeKey = Me.PrjID & "::" & CInt(SubTree)
             Select Case SubTree
                 Case ElriMexQuery.EnumDesc.LocClass
-                    ImgIdx = 15
+                    ImgIdx = ImgElriMex_16.ObjectClass
                 Case ElriMexQuery.EnumDesc.MesClass
-                    ImgIdx = 17
+                    ImgIdx = ImgElriMex_16.MPointClass
                 Case ElriMexQuery.EnumDesc.XtnClass
-                    ImgIdx = 19
+                    ImgIdx = ImgElriMex_16.MXDFile
             End Select
             aNode.Nodes.Add(NodeKey, NodeText, ImgIdx, ImgIdx)
             aNode.Nodes(NodeKey).Tag = SubTree
@@ -146,7 +146,7 @@ Partial Public Class ElriMexDatabase
         Public ReadOnly Property ADOConnection() As String
             Get
                 ' The connection string of a lost entry (bit 16) is hidden.
-                If Not CBool(_ObjTag._Source And 16) Then
+                If Not CBool(_ObjTag._Source And oxModul.elrimexDBSource.Lost) Then
                     Return Me._ObjTag.ADOConnection
                 Else
                     Return ""
@@ -171,15 +171,15 @@ Partial Public Class ElriMexDatabase
                 ' Source values are 2 user, 4 registry and 8 INI file. Adding 16 marks the
                 ' configuration entry as lost, e.g. 20 = 16 + 4.
                 Select Case _ObjTag._Source
-                    Case 4
+                    Case oxModul.elrimexDBSource.REG
                         Return "ElriMex-Configuration (Registry)"
-                    Case 8
+                    Case oxModul.elrimexDBSource.SYS
                         Return "ElriMex-Configuration (ElriMex.INI)"
-                    Case 2
+                    Case oxModul.elrimexDBSource.USR
                         Return "user"
-                    Case 20
+                    Case oxModul.elrimexDBSource.LostReg
                         Return "lost ElriMex-Configuration (Registry)"
-                    Case 24
+                    Case oxModul.elrimexDBSource.LostSYS
                         Return "lost ElriMex-Configuration (ElriMex.INI)"
                     Case Else
                         Return "unkown"
@@ -283,7 +283,7 @@ Partial Public Class ElriMexDatabase
         <Browsable(False)> _
         Public ReadOnly Property HlpKeyword() As String Implements AGS.CPropertyUI.ICPropertySet.HlpKeyword
             Get
-                Return CStr(4000)
+                Return "4000"
             End Get
         End Property
 
@@ -332,12 +332,12 @@ Partial Public Class ElriMexDatabase
         Public Sub New()
             Dim xtn As ElriMexConfiguration
             xtn = ElriMexConfiguration.getElriMexConfiguration()
-            Dim DirFiles As System.Collections.Generic.List(Of oxModul.elrimexDBShortDef)
-            DirFiles = xtn.Databases
-            For Each geoDB As oxModul.elrimexDBShortDef In DirFiles
-                Dim aDatabase As New ElriMexDatabase(geoDB.Name, geoDB.ADOConnection, geoDB.Source)
+            Dim dbDefs As System.Collections.Generic.List(Of oxModul.elrimexDBShortDef)
+            dbDefs = xtn.Databases
+            For Each dbDef As oxModul.elrimexDBShortDef In dbDefs
+                Dim aDatabase As New ElriMexDatabase(dbDef.Name, dbDef.ADOConnection, dbDef.Source)
                 Add(aDatabase)
-            Next geoDB
+            Next dbDef
         End Sub
 
         Public ReadOnly Property CountUsed() As Integer
@@ -462,39 +462,39 @@ Partial Public Class ElriMexDatabase
         Friend Sub AddFromFile(ByVal aFileName As String, Optional ByVal aDbState As EnumState = EnumState.DbsUsed)
             Dim dbCnn As System.Data.Common.DbConnectionStringBuilder
             Dim dbName As String
-            Dim dbSrc As String
+            Dim localMessage As String
             Dim newDb As ElriMexDatabase = Nothing
             Dim qryErrs As GoQueryUpdateException
             Dim extCur As String = IO.Path.GetExtension(aFileName).ToLower
 
             Select Case extCur
-                Case ".mdb".ToLower
+                Case ".mdb"
                     dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.Jet.OLEDB.4.0"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)
                     newDb = New ElriMexDatabase(dbName, dbCnn.ConnectionString, oxModul.elrimexDBSource.USR)
-                Case ".accdb".ToLower
+                Case ".accdb"
                     dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.ACE.OLEDB.12.0"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)
                     newDb = New ElriMexDatabase(dbName, dbCnn.ConnectionString, oxModul.elrimexDBSource.USR)
-                Case ".sdf".ToLower
+                Case ".sdf"
                     dbCnn = New System.Data.Common.DbConnectionStringBuilder
                     dbCnn("Provider") = "Microsoft.SQLSERVER.CE.OLEDB.3.5"
                     dbCnn("Data Source") = aFileName
                     dbName = IO.Path.GetFileNameWithoutExtension(aFileName)
                     newDb = New ElriMexDatabase(dbName, dbCnn.ConnectionString, oxModul.elrimexDBSource.USR)
-                Case ".udl".ToLower
+                Case ".udl"
                     dbName = String.Format("{0} (udl)", IO.Path.GetFileNameWithoutExtension(aFileName))
                     ' A .udl file is passed as File Name so OLE DB reads the connection from the
                     ' link file. The name gets a (udl) suffix.
                     newDb = New ElriMexDatabase(dbName, String.Format("File Name={0}", aFileName), oxModul.elrimexDBSource.USR)
                 Case Else
-                    dbSrc = String.Format(gElriMex.GetResTerm("errMsg_DdbCnn_FileType"), vbCrLf, IO.Path.GetExtension(aFileName))
-                    gElriMex.Log.Warning(dbSrc, aFileName)
-                    Microsoft.VisualBasic.MsgBox(dbSrc, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, _
+                    localMessage = String.Format(gElriMex.GetResTerm("errMsg_DdbCnn_FileType"), vbCrLf, IO.Path.GetExtension(aFileName))
+                    gElriMex.Log.Warning(localMessage, aFileName)
+                    Microsoft.VisualBasic.MsgBox(localMessage, MsgBoxStyle.OkOnly + MsgBoxStyle.Exclamation, _
                                                  gElriMex.GetResTitle("dbsTNodeAdd", ""))
             End Select
             If newDb IsNot Nothing Then
@@ -564,7 +564,7 @@ Partial Public Class ElriMexDatabase
             If Not String.IsNullOrEmpty(MyMsg) Then Throw New GoQueryUpdateException(MyMsg)
         End Sub
 
-        Friend Sub RefreschFClasses()
+        Friend Sub RefreshFClasses()
             Dim MyMsg = ""
             Dim qErrs As String
             For Each db As ElriMexDatabase In Me.FindAll(Function(xdb As ElriMexDatabase) (xdb.State And EnumState.DbsUsed) <> 0)

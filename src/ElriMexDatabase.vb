@@ -43,7 +43,7 @@ Partial Public Class ElriMexDatabase
 
     Public Enum EnumFieldType
         Coord = 8198
-        FiledType = 254
+        FieldType = 254
         FieldTypeInteger = 2
         FieldTypeDouble = 4
         FieldTypeString = 8
@@ -150,7 +150,7 @@ Partial Public Class ElriMexDatabase
         MyBase.New()
         Me._Source = 0
         Me._QryExtent = oxModul.elrimexQueryExtentType4DB.ParentExtent
-        InitializeFielNames()
+        InitializeFieldNames()
     End Sub
 
     ''' <summary>
@@ -181,7 +181,7 @@ Partial Public Class ElriMexDatabase
         ' Only user connections (Source 2) are renamed to keep names unique. For example, a second
         ' "Site" becomes "Site (2)" and a third becomes "Site (3)". Configured entries keep their
         ' name because Initialize reads the configuration by name.
-        If exDb IsNot Nothing AndAlso Me._Source = 2 Then
+        If exDb IsNot Nothing AndAlso Me._Source = oxModul.elrimexDBSource.USR Then
             BasisName = Me._Name
             cnt = 1
             Do While exDb.Databases.Exists(Function(qdb As ElriMexDatabase) qdb.Name = Me._Name)
@@ -199,11 +199,11 @@ Partial Public Class ElriMexDatabase
     Friend Sub Overload(ByRef aDatabase As ElriMexDatabase)
         If aDatabase Is Nothing Then
             ' Favorit removed from Configuration
-            If Me._Source <> 2 Then
+            If Me._Source <> oxModul.elrimexDBSource.USR Then
                 ' Bit 16 marks a lost entry. ConnectionInitialize then refuses to open it, and the
                 ' property grid shows Source 20 or 24 as lost. User connections (Source 2) are
                 ' left untouched.
-                Me._Source = Me._Source Or 16
+                Me._Source = Me._Source Or oxModul.elrimexDBSource.Lost
                 Me.ConnectionDispose()
                 Me.setState(ElriMexDatabase.EnumState.DbsFailure)
             End If
@@ -229,9 +229,9 @@ Partial Public Class ElriMexDatabase
         Me._ADOCnn = IIf(aDbADOConnection IsNot Nothing, aDbADOConnection, Me._ADOCnn)
         Me._DbObjectMask = "%"
         Me._DbSchemaMask = "%"
-        Me.InitializeFielNames()
+        Me.InitializeFieldNames()
         Me.InitializeSqlSettings(Me._Config)
-        Me.LoadPorperties()
+        Me.LoadProperties()
     End Sub
 
     ''' <summary>
@@ -239,7 +239,7 @@ Partial Public Class ElriMexDatabase
     ''' </summary>
     Friend FieldNames As New Dictionary(Of EnumFieldName, String)
 
-    Private Sub InitializeFielNames()
+    Private Sub InitializeFieldNames()
         FieldNames.Clear()
 
         FieldNames.Add(EnumFieldName.PrjID, "PRJ_ID")
@@ -345,27 +345,25 @@ Partial Public Class ElriMexDatabase
     ''' </summary>
     Private Function SaveDBConfig() As String
         SaveDBConfig = ""
-        If mSqlSettings(1) = "ELRIMEX" Then
-        Else
+        If mSqlSettings(1) <> "ELRIMEX" Then
             SaveDBConfig = String.Format("{1}{0}OneTableSetPrefix={2}", _
                                          vbCrLf, SaveDBConfig, Me.mSqlSettings(1))
         End If
         ' Every owner slot ends in the "." that InitializeSqlSettings adds, whatever the database
         ' type, so one character is cut off for each.
-        Dim idx As Integer = 1
         If mSqlSettings(2) = mSqlSettings(3) Then
             If mSqlSettings(2) <> "" Then
-                SaveDBConfig = String.Format("{1}{0}OWNER={2}", vbCrLf, SaveDBConfig, mSqlSettings(2).Substring(0, mSqlSettings(2).Length - idx))
+                SaveDBConfig = String.Format("{1}{0}OWNER={2}", vbCrLf, SaveDBConfig, mSqlSettings(2).Substring(0, mSqlSettings(2).Length - 1))
             End If
         Else
-            SaveDBConfig = String.Format("{1}{0}OWNER={2},{3}", vbCrLf, SaveDBConfig, mSqlSettings(2).Substring(0, mSqlSettings(2).Length - idx), mSqlSettings(3).Substring(0, mSqlSettings(3).Length - idx))
+            SaveDBConfig = String.Format("{1}{0}OWNER={2},{3}", vbCrLf, SaveDBConfig, mSqlSettings(2).Substring(0, mSqlSettings(2).Length - 1), mSqlSettings(3).Substring(0, mSqlSettings(3).Length - 1))
         End If
     End Function
 
     ''' <summary>
     ''' Reads the project list display settings from the registry key for this database name.
     ''' </summary>
-    Private Sub LoadPorperties()
+    Private Sub LoadProperties()
         Dim defOrd As Integer
         Dim defView As Integer
         Dim prjOrder As String
@@ -414,7 +412,7 @@ Partial Public Class ElriMexDatabase
         Set(ByVal value As String)
             ' Only user connections (Source 2) can be renamed. Configured entries are looked up by
             ' name in the configuration, so their name stays fixed.
-            If Me.Source = 2 Then
+            If Me.Source = oxModul.elrimexDBSource.USR Then
                 Me._Name = value
             End If
         End Set
@@ -435,7 +433,7 @@ Partial Public Class ElriMexDatabase
             Dim strAutoOpen As String
             ' Auto-open is honoured only for Source 8. Any AutoOpen value other than "1" counts as
             ' off.
-            If Me._Source = 8 Then
+            If Me._Source = oxModul.elrimexDBSource.SYS Then
                 xtn = ElriMexConfiguration.getElriMexConfiguration
                 strAutoOpen = ElriMexConfiguration.GetConfigParameter(Me._Config, "AutoOpen", "0")
 
@@ -455,7 +453,7 @@ Partial Public Class ElriMexDatabase
             Dim result As Integer
             Try
                 ' A value that cannot convert to Integer is treated as 0.
-                result = ElriMexConfiguration.GetConfigParameter(Me._Config, "UniqueLocationID", CStr(0))
+                result = ElriMexConfiguration.GetConfigParameter(Me._Config, "UniqueLocationID", "0")
             Catch ex As Exception
                 result = 0
             End Try
@@ -529,7 +527,6 @@ Partial Public Class ElriMexDatabase
             End If
         End Get
         Set(ByVal value As IDbConnection)
-            Dim builder As New Data.Common.DbConnectionStringBuilder
             If Me._DbCnn IsNot Nothing Then
                 Me._DbCnn.Dispose()
                 Me._DbCnn = Nothing
@@ -779,22 +776,19 @@ Partial Public Class ElriMexDatabase
     ''' DbsFailure (drops the connection). So DbsOpen Or DbsUsed gets an ID before connecting.
     ''' </summary>
     Public Sub setState(ByVal aState As EnumState)
-        Dim geoState As EnumState
-        geoState = aState
-        geoState = geoState And &HFFFFFFFF
-        If (geoState And EnumState.DbsUsed) <> 0 AndAlso (Me._State And EnumState.DbsUsed) = 0 Then
+        If (aState And EnumState.DbsUsed) <> 0 AndAlso (Me._State And EnumState.DbsUsed) = 0 Then
             ' Favorite is used
             Me.SetDirty()
             Me.SetXtnID(EnumState.DbsUsed)
             Me._State = Me._State Or EnumState.DbsUsed
         End If
-        If (geoState And EnumState.DbsOpen) <> 0 Then
+        If (aState And EnumState.DbsOpen) <> 0 Then
             ' Build Connection
             Me.ConnectionInitialize()
             ' Read Query Settings
-            Me.LoadPorperties()
+            Me.LoadProperties()
         End If
-        If (geoState And EnumState.DbsFailure) <> 0 Then
+        If (aState And EnumState.DbsFailure) <> 0 Then
             ' ERROR
             Me.DbCnn = Nothing
             Me._State = Me._State Or EnumState.DbsFailure
@@ -807,22 +801,21 @@ Partial Public Class ElriMexDatabase
     ''' end.
     ''' </summary>
     Public Sub resetState(ByVal aState As EnumState)
-        Dim geoState As EnumState
-        geoState = aState
-        geoState = geoState And &HFFFFFFFF
-        If (geoState And EnumState.DbsUsed) <> 0 Then
+        Dim clearState As EnumState
+        clearState = aState
+        If (clearState And EnumState.DbsUsed) <> 0 Then
             ' Favorit reset to Unknown
             Me.SetDirty()
-            geoState = geoState Or EnumState.DbsOpen
+            clearState = clearState Or EnumState.DbsOpen
             Me.Queries.FClassesDrop()
             Me._SpatialReference = Nothing
             Me.SetXtnID(Not EnumState.DbsUsed)
         End If
-        If (geoState And EnumState.DbsOpen) <> 0 Then
+        If (clearState And EnumState.DbsOpen) <> 0 Then
             ' Close DB-Connection
             Me.DbCnn = Nothing
         End If
-        Me._State = Me._State And Not geoState 'Bitwise And Not
+        Me._State = Me._State And Not clearState 'Bitwise And Not
     End Sub
 
     ''' <summary>
@@ -841,17 +834,17 @@ Partial Public Class ElriMexDatabase
     ''' no such key. The key is matched case-insensitively.
     ''' </summary>
     Private Function getNameFromADOConnection()
-        Dim dbPro As String = Nothing
+        Dim dbName As String = Nothing
         Dim keyName As String
         Dim Cnv As Data.Common.DbConnectionStringBuilder = New Data.Common.DbConnectionStringBuilder
         Cnv.ConnectionString = Me._ADOCnn
         For Each keyName In Cnv.Keys
             If keyName.ToLower = "data source" Then
-                dbPro = System.IO.Path.GetFileNameWithoutExtension(Cnv(keyName))
+                dbName = System.IO.Path.GetFileNameWithoutExtension(Cnv(keyName))
                 Exit For
             End If
         Next
-        Return dbPro
+        Return dbName
     End Function
 
     Private Function getSchemaMaskFromADOConnection()
@@ -873,9 +866,7 @@ Partial Public Class ElriMexDatabase
     ''' different key order therefore counts as different.
     ''' </summary>
     Friend Shared Function ADOConnectionEquals(ByRef ObjA As ElriMexDatabase, ByRef ObjB As ElriMexDatabase) As Boolean
-        Dim result As Boolean = True
-        result = (ObjA._ADOCnn.ToLower = ObjB._ADOCnn.ToLower)
-        Return result
+        Return (ObjA._ADOCnn.ToLower = ObjB._ADOCnn.ToLower)
     End Function
 
     ''' <summary>
@@ -937,9 +928,9 @@ Partial Public Class ElriMexDatabase
         MyPropSet.SetProperty("GUID", Me._GUID)
         MyPropSet.SetProperty("DbID", Me._DbID)
         MyPropSet.SetProperty("Name", Me._Name)
-        ' Masking with &HE keeps only the 2, 4 and 8 bits, so a lost entry is saved as its plain
-        ' source; e.g. 24 becomes 8.
-        MyPropSet.SetProperty("CSrc", Me._Source And &HE)
+        ' Masking with UsrRegSys keeps only the 2, 4 and 8 bits, so a lost entry is saved as its
+        ' plain source; e.g. 24 becomes 8.
+        MyPropSet.SetProperty("CSrc", Me._Source And oxModul.elrimexDBSource.UsrRegSys)
         MyPropSet.SetProperty("CStr", Me._ADOCnn)
         ' Saves the config rebuilt from the SQL settings, not the raw configuration text.
         MyPropSet.SetProperty("Conf", Me.SaveDBConfig)
@@ -1003,7 +994,7 @@ Partial Public Class ElriMexDatabase
             ' Placed in Finally so the SQL settings exist even when Conf is missing.
             MyDatabase.InitializeSqlSettings(MyConfig)
         End Try
-        MyDatabase.LoadPorperties()
+        MyDatabase.LoadProperties()
         Try
             Dim QryCnt As Integer = CInt(MyPropSet.GetProperty("QCnt"))
             ' Queries follow the property set in the stream. A failure stops reading further
@@ -1064,7 +1055,7 @@ Partial Public Class ElriMexDatabase
         ' Returns at once when a connection exists, so repeated calls do nothing.
         If Me._DbCnn IsNot Nothing Then
             Exit Sub
-        ElseIf CBool(Me.Source And 16) Then
+        ElseIf CBool(Me.Source And oxModul.elrimexDBSource.Lost) Then
             ' Favorit lost in Configuration
             xtn = ElriMexConfiguration.getElriMexConfiguration
             localError = String.Format(gElriMex.GetResTerm("dlgMsg_DbCnn_ErrorOnOpen"), vbCrLf, Me.Name)
@@ -1374,7 +1365,7 @@ Partial Public Class ElriMexDatabase
     ''' True only when the column query runs and yields a first row. ExecuteScalar gives Nothing for
     ''' an empty result, so an empty table reports false, the same as a missing column.
     ''' </summary>
-    Friend Function DbFldExtists(ByVal aTblName As String, ByVal aFldName As String) As Boolean
+    Friend Function DbFldExists(ByVal aTblName As String, ByVal aFldName As String) As Boolean
         Dim result As Boolean
         Dim FldCmd As IDbCommand
         Dim FldExists As Object
@@ -1391,7 +1382,7 @@ Partial Public Class ElriMexDatabase
             FldCmd.Dispose()
             result = Not (FldExists Is Nothing)
         Catch exp0 As Exception
-            gElriMex.Log.Critical(String.Format("ElriMexDatabase.DbFldExtists(""{0}"", ""{1}"")", aTblName, aFldName), exp0.Message, exp0.StackTrace)
+            gElriMex.Log.Critical(String.Format("ElriMexDatabase.DbFldExists(""{0}"", ""{1}"")", aTblName, aFldName), exp0.Message, exp0.StackTrace)
             result = False
         End Try
         Return result
@@ -1625,10 +1616,10 @@ Partial Public Class ElriMexDatabase
     ''' project filter is empty, so the whole database is counted.
     ''' </summary>
     Private Function ReadDbInvTypes(ByVal aPrjID As String) As List(Of KeyValuePair(Of String, String))
-        Dim Filter2Code As New List(Of KeyValuePair(Of String, String)) 'Code - Name 
+        Dim invTypes As New List(Of KeyValuePair(Of String, String)) 'Code - Name 
         Dim result As New List(Of KeyValuePair(Of String, String))     'Code - Name 
         Dim sqlCmd As String
-        Dim sqlCnt As String
+        Dim sqlWhr As String
 
 
         'Step 1: Full set of "inv"-Types = Option & Visibility
@@ -1636,18 +1627,18 @@ Partial Public Class ElriMexDatabase
         Using aCmd As IDbCommand = createDBCommand(sqlCmd)
             Using aRec As IDataReader = aCmd.ExecuteReader
                 While aRec.Read
-                    Filter2Code.Add(New KeyValuePair(Of String, String)(aRec("qDESC"), aRec("qNAME")))
+                    invTypes.Add(New KeyValuePair(Of String, String)(aRec("qDESC"), aRec("qNAME")))
                 End While
             End Using
         End Using
 
         'Step 2: Select "inv"-Types defined and filled for PRJ_ID = aPrjID
-        sqlCnt = getSqlClause(Me.PrjID = aPrjID, EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND, aPrjID)
+        sqlWhr = getSqlClause(Me.PrjID = aPrjID, EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND, aPrjID)
 
-        For Each invType As KeyValuePair(Of String, String) In Filter2Code
+        For Each invType As KeyValuePair(Of String, String) In invTypes
             ' The INVID pattern is 10 single-character wildcards, then the type code, then 3 more.
             ' So code "AB" matches 15-character INVIDs with AB at positions 11 and 12.
-            sqlCmd = getDbSql(EnumDbSql.Cnt_MesGType, sqlCnt, invType.Key, invType.Value)
+            sqlCmd = getDbSql(EnumDbSql.Cnt_MesGType, sqlWhr, invType.Key, invType.Value)
 
             Using aCmd As IDbCommand = createDBCommand(sqlCmd)
                 Using aRec As IDataReader = aCmd.ExecuteReader
@@ -1658,7 +1649,6 @@ Partial Public Class ElriMexDatabase
                     If aRec.Item("qCNT") > 0 Then
                         result.Add(New KeyValuePair(Of String, String)(aRec("qDESC"), aRec("qNAME")))
                     End If
-                    Continue For
                 End Using
             End Using
         Next
@@ -1731,7 +1721,7 @@ Partial Public Class ElriMexDatabase
         Dim sqlWhr As String
         Dim aCmd As IDbCommand
         Dim aRec As IDataReader
-        Dim protT As String = ElriMexQuery.EnumDesc.LocGType.ToString
+        Dim locGTypeName As String = ElriMexQuery.EnumDesc.LocGType.ToString
         Try
             sqlWhr = getSqlClause(Me.PrjID = aPrjID, EnumDbSql.LOC_LOCREG_WHERE_PrjID_AND, aPrjID)
 
@@ -1746,11 +1736,11 @@ Partial Public Class ElriMexDatabase
                     ' For a real project with at least one type, an "all types" entry with key %
                     ' goes first. Its label comes from resource dbsTNodeLocGTypeAll.
                     If (Me.PrjID <> aPrjID) And (result.Count > 0) Then
-                        result.Insert(0, New KeyValuePair(Of String, String)("%", gElriMex.GetResTerm(String.Format("dbsTNode{0}All", protT))))
+                        result.Insert(0, New KeyValuePair(Of String, String)("%", gElriMex.GetResTerm(String.Format("dbsTNode{0}All", locGTypeName))))
                     End If
                 Catch errExec As Exception
                     result = Nothing
-                    gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadGTypes:: {0}-Liste konnte nicht erstellt werden!", protT), sqlCmd, errExec.Message, errExec.StackTrace)
+                    gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadGTypes:: {0}-Liste konnte nicht erstellt werden!", locGTypeName), sqlCmd, errExec.Message, errExec.StackTrace)
                 Finally
                     aRec.Dispose()
                 End Try
@@ -1772,13 +1762,13 @@ Partial Public Class ElriMexDatabase
     ''' TAB_TYPE 1 table is used. The result gets the LOC_ prefix, or is Nothing when none is found
     ''' or on error.
     ''' </summary>
-    Friend Function ReadDbLocBasTab(ByVal aLOCID) As String
+    Friend Function ReadDbLocBasTab(ByVal aLocType) As String
         Dim result As String = Nothing
         Try
             Dim sqlStm As String
             Dim sqlCmd As IDbCommand
 
-            sqlStm = getDbSql(EnumDbSql.SYS_LOC_BASTAB_OPT, CStr(aLOCID))
+            sqlStm = getDbSql(EnumDbSql.SYS_LOC_BASTAB_OPT, CStr(aLocType))
             sqlCmd = createDBCommand(sqlStm)
 
 
@@ -1788,7 +1778,7 @@ Partial Public Class ElriMexDatabase
             Else
                 sqlCmd.Dispose()
 
-                sqlStm = getDbSql(EnumDbSql.SYS_LOC_BASTAB, CStr(aLOCID))
+                sqlStm = getDbSql(EnumDbSql.SYS_LOC_BASTAB, CStr(aLocType))
                 sqlCmd = createDBCommand(sqlStm)
 
                 result = CStr(sqlCmd.ExecuteScalar())
@@ -1800,7 +1790,7 @@ Partial Public Class ElriMexDatabase
             End If
             sqlCmd.Dispose()
         Catch ex As Exception
-            gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", aLOCID), ex.Message, ex.StackTrace)
+            gElriMex.Log.Critical(String.Format("ElriMexDatabase.ReadDbLocBasTab(""{0}"")", aLocType), ex.Message, ex.StackTrace)
         End Try
         Return result
     End Function
@@ -1945,15 +1935,15 @@ Partial Public Class ElriMexDatabase
         Dim errNumb As Integer
         Dim sqlCmd As IDbCommand
         Dim sqlRes As Object
-        Dim sqlCov As String
+        Dim sqlStm As String
         Dim GLQEXEC As KeyValuePair(Of String, String) = New KeyValuePair(Of String, String)("", "")
         errNumb = 0 'Clear all
 
         If errNumb = 0 Then
             Try
-                sqlCov = getDbSql(EnumDbSql.SYS_PRJDEFS_ROW, PRJ_ID, _
+                sqlStm = getDbSql(EnumDbSql.SYS_PRJDEFS_ROW, PRJ_ID, _
                                                              "GLQEXEC", GLQ_ID)
-                sqlCmd = createDBCommand(sqlCov)
+                sqlCmd = createDBCommand(sqlStm)
                 Try
                     sqlRes = sqlCmd.ExecuteScalar
                     If sqlRes Is Nothing Then
@@ -1969,8 +1959,8 @@ Partial Public Class ElriMexDatabase
         End If
         If errNumb = 0 Then
             Try
-                sqlCov = getDbSql(EnumDbSql.GLQ_EXECUTE_ROW, GLQ_ID)
-                sqlCmd = createDBCommand(sqlCov)
+                sqlStm = getDbSql(EnumDbSql.GLQ_EXECUTE_ROW, GLQ_ID)
+                sqlCmd = createDBCommand(sqlStm)
                 Try
                     Dim sqlRec As IDataReader = sqlCmd.ExecuteReader
                     Try
@@ -2021,8 +2011,7 @@ Partial Public Class ElriMexDatabase
 
     Friend Function try_GetSchemaTable(ByVal SQL As String) As Integer
         Dim SchemaTable As DataTable = Nothing
-        Dim Result As Integer = try_GetSchemaTable(SQL, SchemaTable)
-        Return Result
+        Return try_GetSchemaTable(SQL, SchemaTable)
     End Function
 
     ''' <summary>

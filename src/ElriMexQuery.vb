@@ -194,7 +194,7 @@ Public Class ElriMexQuery
                     ' When the base table has its own INVID column no extra column is needed.
                     ' Otherwise the LOCREG INVID fragment is passed with its {2}{1}
                     ' placeholders left for the template.
-                    If Me.Database.DbFldExtists(aBASTAB_INVID, "INVID") Then
+                    If Me.Database.DbFldExists(aBASTAB_INVID, "INVID") Then
                         qINVID = ""
                     Else
                         qINVID = "{2}{1}_LOC_LOCREG.INVID, "
