@@ -36,7 +36,7 @@ Public Class ElriMexObject
         Datenerfassung = 1
         GrafikBearbeiten = 2
         MesswerteBearbeiten = 3
-        GrafikdateOeffnen = 4
+        GrafikdateiOeffnen = 4
         ProfilschnittStarten = 5
         LageplanStarten = 6
         DokumentVoransicht = 7
@@ -62,7 +62,7 @@ Public Class ElriMexObject
     ''' SelectableElriMexLayers compares the value without regard to case.
     ''' </summary>
     Private mElriMexLyrProp As String = "XtnID"
-    Private mElriMexLyrGUID As String = "{ac660986-ea87-491d-a777-5a5aa3000ad4}"
+    Private mElriMexLyrGUID As String = "{" & ElriMexExtension.ClassId & "}"
 
 #End Region
 
@@ -149,10 +149,6 @@ Public Class ElriMexObject
                     ' key literally named "Section".
                     mComResGroup.Add(mMtchSection.Groups("key").Value, _
                                      mMtchSection.Groups("val").Value)
-                Else
-                    If mLine = "" Then
-                    Else
-                    End If
                 End If
             End If
         Next
@@ -316,14 +312,14 @@ Public Class ElriMexObject
         Try
             mAppHWnd = GetForegroundWindow()
 
-            Dim mIntPtt As System.Diagnostics.Process
+            Dim mProcess As System.Diagnostics.Process
 
-            mIntPtt = System.Diagnostics.Process.GetProcessesByName("elrimex")(0)
+            mProcess = System.Diagnostics.Process.GetProcessesByName("elrimex")(0)
 
             ' 9 is the Win32 SW_RESTORE command, which restores a minimized window before it is
             ' brought forward.
-            ShowWindow(mIntPtt.MainWindowHandle, 9)
-            SetForegroundWindow(mIntPtt.MainWindowHandle)
+            ShowWindow(mProcess.MainWindowHandle, 9)
+            SetForegroundWindow(mProcess.MainWindowHandle)
         Catch ex As System.Exception
         End Try
 
@@ -722,7 +718,7 @@ Public Class ElriMexObject
 #Region "Class ElriMexObject New/Dispose/Get Prj, Loc, Mes ..."
 
     Public Sub New()
-        Dim mExt As IApplication = ElriMexExtension.GetApplication
+        Dim mApp As IApplication = ElriMexExtension.GetApplication
         Dim mSet As ElriMexXtn.ocSettings = ElriMexXtn.ocSettings.GetSelf()
 
         ' Registered as the shared instance before anything else, so tools constructed from here
@@ -730,7 +726,7 @@ Public Class ElriMexObject
         sElriMexObject = Me
 
         mExtension = ElriMexExtension.GetElriMexExtension
-        mMxDocument = TryCast(mExt.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
+        mMxDocument = TryCast(mApp.Document, ESRI.ArcGIS.ArcMapUI.IMxDocument)
         _Method = enumMethod.Keine
 
         _ComObject = New ElriMex.ocElriMexApplication()
@@ -823,7 +819,7 @@ Public Class ElriMexObject
                                        2, _
                                        0))
             mTools.Add(New ComToolBase(&H15, _
-                                       CType(7, enumComToolType), _
+                                       enumComToolType.JumpHotlink Or enumComToolType.GloRequired, _
                                        2, _
                                        0))
             mTools.Add(New ComToolShowImage(&H16, -1))
@@ -860,7 +856,7 @@ Public Class ElriMexObject
             Dim mLyrXtn As ILayerExtensions
             Dim mUID As UID
             Dim mCnt As Integer
-            Dim mTmp As Boolean
+            Dim mIsElriMexLayer As Boolean
 
             mMap = mMxDocument.FocusMap
 
@@ -874,7 +870,7 @@ Public Class ElriMexObject
             mLayer = mLayers.Next
             While Not mLayer Is Nothing
 
-                mTmp = False
+                mIsElriMexLayer = False
 
                 mLyrXtn = mLayer
                 For mCnt = 0 To mLyrXtn.ExtensionCount - 1
@@ -883,13 +879,13 @@ Public Class ElriMexObject
                         ' An extension without a property set or without the property throws; the
                         ' empty catch skips that extension.
                         If UCase(mPrpSet.GetProperty(mElriMexLyrProp)) = mElriMexLyrGUID.ToUpper Then
-                            mTmp = True
+                            mIsElriMexLayer = True
                         End If
                     Catch ex As Exception
                     End Try
                 Next
 
-                If mLayer.Selectable And mTmp Then
+                If mLayer.Selectable And mIsElriMexLayer Then
                     mGLayers.Add(mLayer)
                 End If
 
@@ -969,8 +965,6 @@ Public Class ElriMexObject
     ''' Nothing, also when there are no linked layers.
     ''' </summary>
     Friend Function GetTopMostElriMexLayerWithSelection(ByRef pMap As ESRI.ArcGIS.Carto.IMap) As ESRI.ArcGIS.Carto.IFeatureLayer
-        Dim vFeatureLayer As ESRI.ArcGIS.Carto.IFeatureLayer
-
         Dim pSelSet As ESRI.ArcGIS.Geodatabase.ISelectionSet
         Dim cnt As Integer
         Dim pEnumLayer As ESRI.ArcGIS.Carto.IEnumLayer

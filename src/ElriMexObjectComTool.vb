@@ -62,7 +62,7 @@ Partial Public Class ElriMexObject
 
         Protected Friend ReadOnly Property XtnID() As String
             Get
-                XtnID = CType(ElriMexBase.Item.ExtensionUID, ESRI.ArcGIS.esriSystem.UID).Value.ToString
+                XtnID = ElriMexBase.Item.ExtensionUID.Value.ToString
             End Get
         End Property
 
@@ -200,7 +200,6 @@ Partial Public Class ElriMexObject
             Dim mRetVal As Integer = 0
             Dim mHWnd As IntPtr
             Dim mComRes As Integer
-            Dim mComAutoSelect As Boolean
 
             Try
                 mQry = ElriMexQuery.GetQryFromFLayer(aFLayer)

@@ -33,7 +33,7 @@ Partial Public Class ElriMexObject
         Friend LyrName As String
         Friend OutPageCount As Integer
         Friend ParamGlxVersion As String = ""
-        Friend ParamGlxScale As String = 0
+        Friend ParamGlxScale As String = "0"
         Friend ParamGlxPageNo As Integer = 1
         Friend ParamImgType As Integer = 21
         Friend ParamImgResolution As Integer = 0
@@ -81,13 +81,6 @@ Partial Public Class ElriMexObject
         ''' </summary>
         Friend Overrides Function Execute(ByRef aFLayer As ESRI.ArcGIS.Carto.IFeatureLayer) _
                         As Integer
-
-            Dim mDir As String
-            Dim mParams As String
-            Dim mComKeyList As String
-            Dim mComRes As Object
-            Dim mComResType As Integer
-            Dim mMsg As String
 
             Dim aDirection As ESRI.ArcGIS.Geometry.esriTransformDirection
             Dim aGeoTrans As ESRI.ArcGIS.Geometry.IGeoTransformation
@@ -175,11 +168,6 @@ Partial Public Class ElriMexObject
                             mSR = mFKey.Project(mQry.SpatialReference, mMap.SpatialReference)
                         Next
                     Else
-                        Dim pPjCSTarget As ISpatialReference
-                        Dim pPjCSSource As ISpatialReference
-                        pPjCSTarget = mMap.SpatialReference
-                        pPjCSSource = mQry.SpatialReference
-
                         Dim mSrTmp1 As ISpatialReference3
                         Dim mSrTmp2 As ISpatialReference3
                         aGeoTrans.GetSpatialReferences(mSrTmp1, mSrTmp2)
@@ -212,7 +200,6 @@ Partial Public Class ElriMexObject
         ''' added only while a temp folder is used.
         ''' </summary>
         Private Function ComParamsBuild() As Object
-            Dim mResType As String
             Dim mParams As String
 
             '* ProducePortalImage
@@ -270,7 +257,6 @@ Partial Public Class ElriMexObject
 
         Private Sub SetParams(ByVal aParamString As String)
             Dim mLine As String
-            Dim mMtchSection As Match
             Dim mMtchKeyVal As Match
             Dim mRegexSection As Regex
             Dim mRegexKeyVal As Regex
@@ -302,20 +288,19 @@ Partial Public Class ElriMexObject
         Private Function GetImage(ByRef aInvID As String, ByVal aParams As String) As Object
             Dim mComRes As Object
             Dim mComResType As Integer
-            Dim mDir As String
-            Dim mMsg As String
+            Dim mOutFile As String
 
             If mTmpDir = "" Then
-                mDir = ""
+                mOutFile = ""
             Else
-                mDir = Path.Combine(mTmpDir, String.Format("an{0}.emf", aInvID))
+                mOutFile = Path.Combine(mTmpDir, String.Format("an{0}.emf", aInvID))
             End If
 
             Dim mParams As String
             mParams = String.Format( _
                             aParams, _
                             aInvID, _
-                            mDir, _
+                            mOutFile, _
                             GetHash(), _
                             mGdObject.RegHandle)
 
@@ -324,7 +309,7 @@ Partial Public Class ElriMexObject
             mComRes = mGdObject._ComObject.ProduceData(mParams, mComResType)
 
             If mComResType = 0 Then
-                GetImage = IIf(mDir = "", mComRes, mDir)
+                GetImage = IIf(mOutFile = "", mComRes, mOutFile)
             Else
                 GetImage = Nothing
                 Throw New System.ApplicationException( _

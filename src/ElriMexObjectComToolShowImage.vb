@@ -15,7 +15,7 @@ Partial Public Class ElriMexObject
         Friend LyrName As String
         Friend OutPageCount As Integer
         Friend ParamGlxVersion As String = ""
-        Friend ParamGlxScale As String = 0
+        Friend ParamGlxScale As String = "0"
         Friend ParamGlxPageNo As Integer = 1
         Friend ParamImgType As Integer = 21
         Friend ParamImgResolution As Integer = 0
@@ -27,7 +27,7 @@ Partial Public Class ElriMexObject
 
         Sub New(ByVal aDesc As Integer, _
                 ByVal aMethID As Integer)
-            MyBase.New(aDesc, CType(6, enumComToolType), aMethID, 0)
+            MyBase.New(aDesc, enumComToolType.ToolHotlink Or enumComToolType.GloRequired, aMethID, 0)
         End Sub
 
 
@@ -72,7 +72,6 @@ Partial Public Class ElriMexObject
         End Function
 
         Private Function ComParamsBuild() As Object
-            Dim mResType As String
             Dim mParams As String
 
             '* ProducePortalImage
@@ -109,27 +108,26 @@ Partial Public Class ElriMexObject
                                   Optional ByVal aKeepIfExists As Boolean = False) As Object
             Dim mComRes As Object
             Dim mComResType As Integer
-            Dim mDir As String
-            Dim mMsg As String
-            Dim mKEI As Boolean
+            Dim mOutFile As String
+            Dim mKeepIfExists As Boolean
 
             If mTmpDir = "" Then
-                mDir = ""
-                mKEI = False
+                mOutFile = ""
+                mKeepIfExists = False
             Else
-                mDir = Path.Combine(mTmpDir, String.Format("ox{0}.emf", aInvID))
-                mKEI = aKeepIfExists
+                mOutFile = Path.Combine(mTmpDir, String.Format("ox{0}.emf", aInvID))
+                mKeepIfExists = aKeepIfExists
             End If
 
-            If mKEI AndAlso File.Exists(mDir) Then
-                Return mDir
+            If mKeepIfExists AndAlso File.Exists(mOutFile) Then
+                Return mOutFile
             End If
 
             Dim mParams As String
             mParams = String.Format( _
                             aParams, _
                             aInvID, _
-                            mDir, _
+                            mOutFile, _
                             GetHash(), _
                             mGdObject.RegHandle)
 
@@ -143,7 +141,7 @@ Partial Public Class ElriMexObject
                 ' Converted even when a file was written; in that case the path is returned
                 ' instead of the image.
                 mImage = ElriMex.ocElriMexApplication.convertToImage(mComRes)
-                GetImage = IIf(mDir = "", mImage, mDir)
+                GetImage = IIf(mOutFile = "", mImage, mOutFile)
             Else
                 GetImage = Nothing
                 Throw New System.ApplicationException( _

@@ -75,7 +75,7 @@ Partial Public Class ElriMexObject
                                 ByVal aSize As Double, _
                                 Optional ByVal aAnchorPnt As ESRI.ArcGIS.Carto.esriAnchorPointEnum = ESRI.ArcGIS.Carto.esriAnchorPointEnum.esriTopLeftCorner, _
                                 Optional ByVal aXOffset As Double = 0, _
-                                Optional ByVal aYOffest As Double = 0)
+                                Optional ByVal aYOffset As Double = 0)
 
             If _Shape.IsEmpty Then
                 Exit Sub
@@ -88,7 +88,7 @@ Partial Public Class ElriMexObject
             Dim mEnvOut As ESRI.ArcGIS.Geometry.IEnvelope
             Dim mGraDataset As ESRI.ArcGIS.Geodatabase.IGeoDataset
 
-            Dim mWidth, mHeigt As Double
+            Dim mWidth, mHeight As Double
             Dim mNewWidth, mNewHeight As Double
 
             mGraContainer = aGLayer
@@ -103,22 +103,22 @@ Partial Public Class ElriMexObject
                 mPicElement.ImportPictureFromFile(CType(Me.Tag, String))
             End If
 
-            mPicElement.QueryIntrinsicSize(mWidth, mHeigt)
+            mPicElement.QueryIntrinsicSize(mWidth, mHeight)
 
             'Die Picturebox hat eine andere Proportion, muss angepasst werden
-            If mWidth < mHeigt Then
-                mNewWidth = (aSize * mWidth) / mHeigt
+            If mWidth < mHeight Then
+                mNewWidth = (aSize * mWidth) / mHeight
                 mNewHeight = aSize
             Else
                 mNewWidth = aSize
-                mNewHeight = (aSize * mHeigt) / mWidth
+                mNewHeight = (aSize * mHeight) / mWidth
             End If
 
             Dim mXC As Double
             Dim mYC As Double
             ' The anchor point is the envelope centre plus the offsets, in the shape's map units.
             mXC = (_Shape.Envelope.XMin + _Shape.Envelope.XMax) / 2 + aXOffset
-            mYC = (_Shape.Envelope.YMin + _Shape.Envelope.YMax) / 2 + aYOffest
+            mYC = (_Shape.Envelope.YMin + _Shape.Envelope.YMax) / 2 + aYOffset
             Select Case aAnchorPnt
                 Case ESRI.ArcGIS.Carto.esriAnchorPointEnum.esriTopLeftCorner
                     ' The anchor names the picture corner placed on the point. Example: point
@@ -166,7 +166,7 @@ Partial Public Class ElriMexObject
                                 ByVal aSize As Double, _
                                 Optional ByVal aAnchorPnt As ESRI.ArcGIS.Carto.esriAnchorPointEnum = ESRI.ArcGIS.Carto.esriAnchorPointEnum.esriTopLeftCorner, _
                                 Optional ByVal aXOffset As Double = 0, _
-                                Optional ByVal aYOffest As Double = 0)
+                                Optional ByVal aYOffset As Double = 0)
 
             If _Shape.IsEmpty Then
                 Exit Sub
@@ -179,7 +179,7 @@ Partial Public Class ElriMexObject
             Dim mPicElement As ESRI.ArcGIS.Carto.IPictureElement4
             Dim mEnvOut As ESRI.ArcGIS.Geometry.IEnvelope
 
-            Dim mWidth, mHeigt As Double
+            Dim mWidth, mHeight As Double
             Dim mNewWidth, mNewHeight As Double
 
             mGraContainer = aGLayer
@@ -193,21 +193,21 @@ Partial Public Class ElriMexObject
                 mPicElement.ImportPictureFromFile(CType(Me.Tag, String))
             End If
 
-            mPicElement.QueryIntrinsicSize(mWidth, mHeigt)
+            mPicElement.QueryIntrinsicSize(mWidth, mHeight)
 
             'Die Picturebox hat eine andere Proportion, muss angepasst werden
-            If mWidth < mHeigt Then
-                mNewWidth = (aSize * mWidth) / mHeigt
+            If mWidth < mHeight Then
+                mNewWidth = (aSize * mWidth) / mHeight
                 mNewHeight = aSize
             Else
                 mNewWidth = aSize
-                mNewHeight = (aSize * mHeigt) / mWidth
+                mNewHeight = (aSize * mHeight) / mWidth
             End If
 
             Dim mXC As Double
             Dim mYC As Double
             mXC = (_Shape.Envelope.XMin + _Shape.Envelope.XMax) / 2 + aXOffset
-            mYC = (_Shape.Envelope.YMin + _Shape.Envelope.YMax) / 2 + aYOffest
+            mYC = (_Shape.Envelope.YMin + _Shape.Envelope.YMax) / 2 + aYOffset
             Select Case aAnchorPnt
                 Case ESRI.ArcGIS.Carto.esriAnchorPointEnum.esriTopLeftCorner
                     mEnvOut.PutCoords(mXC, mYC - mNewHeight, mXC + mNewWidth, mYC)

@@ -1756,7 +1756,7 @@ Public Class ElriMexQuery
                 For extIdx = 0 To pLyrFileX.ExtensionCount - 1
                     Try
                         pPropSet = CType(pLyrFileX.Extension(extIdx), IPropertySet2)
-                        If UCase(pPropSet.GetProperty("XtnID")) = "{ac660986-ea87-491d-a777-5a5aa3000ad4}".ToUpper Then
+                        If UCase(pPropSet.GetProperty("XtnID")) = ("{" & ElriMexExtension.ClassId & "}").ToUpper Then
                             extFoundIdx = extIdx
                         End If
                     Catch ex As Exception

@@ -55,7 +55,7 @@ Public NotInheritable Class OxFrmComToolPictureCommand
 
     Private m_application As IApplication
     Private m_dockableWindow As IDockableWindow
-    Private Const DockableWindowGuid As String = "{f7309da8-9acf-4cbd-afeb-55fb95aa643f}"
+    Private Const DockableWindowGuid As String = "{" & OxComToolFrmPictureDef.ClassId & "}"
 
     ' Return Image: change bitmap name if you copy this source into different class
     ' should be 16x16

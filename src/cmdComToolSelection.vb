@@ -75,10 +75,10 @@ Public NotInheritable Class cmdComToolSelection
             End If
 
 
-            Dim ico As ElriMexObject.ComToolBase = mCboTools.SelectedTool
+            Dim aTool As ElriMexObject.ComToolBase = mCboTools.SelectedTool
             ' Type is a bit mask: the tool must carry the ToolSelection flag, and a positive
             ' GloExclamation disables it.
-            If ico Is Nothing OrElse (ico.Type And enumComToolType.ToolSelection) = 0 OrElse ico.GloExclamation > 0 Then
+            If aTool Is Nothing OrElse (aTool.Type And enumComToolType.ToolSelection) = 0 OrElse aTool.GloExclamation > 0 Then
                 Return False
             End If
 
