@@ -9,13 +9,13 @@ Imports EnumDesc = ArcMapClassElriMex.ElriMexQuery.EnumDesc
 Imports EnumState = ArcMapClassElriMex.ElriMexDatabase.EnumState
 
 ''' <summary>
-''' The database jobs as the tree, the commands and the document run them against the test database, then the
+''' The tree, the commands and the document at work on the test database, then the
 ''' rules they rest on: the extent filter and geometry errors of FClassUpdate, the SQL templates, XtnID and QryID.
 ''' </summary>
 Public Class DatabaseTests
     Inherits DatabaseFixture
 
-#Region "Jobs"
+#Region "Tree, commands and document"
     <Fact>
     Public Sub DatabaseTree_AddedDatabaseOpensOnExpandWithProjectsAndStoredQueries()
         Dim aDb As ElriMexDatabase = UseIni()

@@ -4,7 +4,7 @@ Imports ESRI.ArcGIS.esriSystem
 Imports Microsoft.Win32
 
 ''' <summary>
-''' Settings, configuration files, help and about box (jobs 7 and 11). user.config is the user's own
+''' Settings, configuration files, help and about box. user.config is the user's own
 ''' file: each test puts its bytes back and reloads it.
 ''' </summary>
 Public Class SettingsTests
